@@ -1,0 +1,17 @@
+Namespace Controllers
+''' <summary>
+''' Used to wrap the error detected by the Controller.
+''' </summary>
+''' <remarks></remarks>
+Public Class ConnectionErrorException
+    Inherits Exception
+
+    ''' <summary>
+    ''' The inner exception may be omitted, in which case it stays Nothing.
+    ''' </summary>
+    Sub New(ByVal message As String, Optional ByVal innerException As Exception = Nothing)
+        MyBase.New(message, innerException)
+    End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,22 @@
+Namespace Midi
+''' <summary>
+''' Collection of midi port information class.
+''' </summary>
+''' <remarks></remarks>
+Public Class MidiPortInformationCollection
+    Inherits ItemBaseCollection(Of MidiPortInformation)
+
+    ''' <summary>
+    ''' Without a name, the collection is labelled "(MidiPortInformationCollection)"; ListPorts uses
+    ''' "Midi Ports In".
+    ''' </summary>
+    Public Sub New()
+        MyBase.New("(MidiPortInformationCollection)")
+    End Sub
+
+    Public Sub New(ByVal name As String)
+        MyBase.New(name)
+    End Sub
+
+End Class
+End Namespace

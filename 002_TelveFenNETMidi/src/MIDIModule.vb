@@ -27,7 +27,7 @@ Module MIDIModule
         'Capture
         Declare Auto Function midiInGetNumDevs Lib "winmm.dll" Alias "midiInGetNumDevs" () As Integer
         Declare Auto Function midiInGetDevCaps Lib "winmm.dll" Alias "midiInGetDevCaps" (ByVal DeviceID As Integer, ByRef DevCaps As MIDIINCAPS, ByVal Size As Integer) As Integer
-        Declare Auto Function midiInOpen Lib "winmm.dll" Alias "midiInOpen" (ByRef DeviceHandle As Integer, ByVal DeviceID As Integer, ByVal CallbackPtr As System.Delegate, ByVal Instance As Integer, ByVal CallbackFlags As Integer) As Boolean
+        Declare Auto Function midiInOpen Lib "winmm.dll" Alias "midiInOpen" (ByRef DeviceHandle As Integer, ByVal DeviceID As Integer, ByVal CallbackPtr As System.Delegate, ByVal Instance As Integer, ByVal CallbackFlags As Integer) As Integer
         Declare Auto Function midiInClose Lib "winmm.dll" Alias "midiInClose" (ByVal DeviceHandle As Integer) As Integer
         Declare Auto Function midiInStart Lib "winmm.dll" Alias "midiInStart" (ByVal DeviceHandle As Integer) As Integer
         Declare Auto Function midiInStop Lib "winmm.dll" Alias "midiInStop" (ByVal DeviceHandle As Integer) As Integer
@@ -78,7 +78,7 @@ Module MIDIModule
 
 
         <System.Security.Permissions.EnvironmentPermissionAttribute(System.Security.Permissions.SecurityAction.LinkDemand, Unrestricted:=True)> _
-        Public Function Open(ByVal DeviceID As Integer) As Boolean
+        Public Function Open(ByVal DeviceID As Integer) As Integer
             API.midiInGetDevCaps(DeviceID, Info, Marshal.SizeOf(Info))
             ' CALLBACK_FUNCTION tells winmm that the third argument is a function to call for each
             ' incoming message.

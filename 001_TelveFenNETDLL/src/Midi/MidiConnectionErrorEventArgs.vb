@@ -1,14 +1,15 @@
-Namespace Midi
+Namespace Actionners.Midi
 
     ''' <summary>
     ''' MidiConnectionError Event arguments
     ''' </summary>
     ''' <remarks></remarks>
-Public Class MidiConnectionErrorEventArgs
+Public Class MidiErrorEventArgs
     Inherits EventArgs
 
 
     Private _ex As Exception
+    Private _PortName As String
 
 
     ''' <summary>
@@ -18,10 +19,17 @@ Public Class MidiConnectionErrorEventArgs
         MyBase.New()
     End Sub
 
-    Public Sub New(ByVal ex As Exception)
+    Public Sub New(ByVal portName As String, ByVal ex As Exception)
+        _PortName = portName
         _ex = ex
     End Sub
 
+
+    Public ReadOnly Property PortName() As String
+        Get
+            Return (_PortName)
+        End Get
+    End Property
 
     Public ReadOnly Property Exception() As Exception
         Get

@@ -1,6 +1,6 @@
 Imports System.Runtime.Serialization
 
-Namespace Midi
+Namespace Actionners.Midi
 ''' <summary>
 ''' An exception class for MIDI connection problems.
 ''' </summary>

@@ -1,9 +1,9 @@
-Namespace Midi
+Namespace Actionners.Midi
     ''' <summary>
     ''' MidiDisconnected Event arguments
     ''' </summary>
     ''' <remarks></remarks>
-Public Class MidiDisconnectedErrorEventArgs
+Public Class MidiDisconnectedEventArgs
     Inherits EventArgs
 
 

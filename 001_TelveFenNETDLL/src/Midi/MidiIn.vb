@@ -2,7 +2,7 @@ Imports System.Security.Permissions
 Imports TelveFenNET_DLL.ItemBase
 Imports TelveFenNET_Midi
 
-Namespace Midi
+Namespace Actionners.Midi
 ''' <summary>
 ''' Interface class for MIDI input.
 ''' </summary>
@@ -14,22 +14,26 @@ Public Class MidiIn
     ''' Raised when connected. 
     ''' </summary>
     ''' <remarks></remarks>
-    Public Event Connected As EventHandler(Of EventArgs)
+    Public Event Connected As EventHandler(Of MidiConnectedEventArgs)
     ''' <summary>
     ''' Raised when a connection error occurs.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Event ConnectionError As EventHandler(Of MidiConnectionErrorEventArgs)
+    Public Event ConnectionError As EventHandler(Of MidiErrorEventArgs)
     ''' <summary>
     ''' Raised when the current connection is disconnected.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Event Disconnected As EventHandler(Of MidiDisconnectedErrorEventArgs)
+    Public Event Disconnected As EventHandler(Of MidiDisconnectedEventArgs)
     ''' <summary>
     ''' Raised when a MIDI note is received.
     ''' </summary>
     ''' <remarks></remarks>
     Public Event NoteReceived As EventHandler(Of MidiNoteReceivedEventArgs)
+    ''' <summary>
+    ''' Raised when a received message can't be processed.
+    ''' </summary>
+    Public Event MidiError As EventHandler(Of MidiErrorEventArgs)
 
 
     ''' <summary>
@@ -92,13 +96,13 @@ Public Class MidiIn
         Try
             Me.MidiPort.Connect(name)
         Catch ex As Exception
-            RaiseEvent ConnectionError(Me, New MidiConnectionErrorEventArgs(New MidiConnectionErrorException("Unable to connect MidiIn.", ex)))
+            RaiseEvent ConnectionError(Me, New MidiErrorEventArgs(name, New MidiConnectionErrorException("Unable to connect MidiIn.", ex)))
         End Try
 
         ' Reached whether or not the connect succeeded; IsConnected reports the real state.
-        SetName(name)
+        Me.Name = name
 
-        RaiseEvent Connected(Me, New EventArgs())
+        RaiseEvent Connected(Me, New MidiConnectedEventArgs(name))
 
     End Sub
     ''' <summary>
@@ -112,7 +116,7 @@ Public Class MidiIn
             Dim Temp As String = Name
             Me.MidiPort.Close()
 
-            RaiseEvent Disconnected(Me, New MidiDisconnectedErrorEventArgs(Temp))
+            RaiseEvent Disconnected(Me, New MidiDisconnectedEventArgs(Temp))
         End If
     End Sub
 
@@ -123,7 +127,11 @@ Public Class MidiIn
     Private Sub ReceiveNote(ByVal sender As Object, ByVal e As TelveFenNET_Midi.MidiMessageEventArgs) Handles MidiPort.MidiMessage
 
         ' One MidiNote is built per message, timestamped when it is created here.
-        RaiseEvent NoteReceived(Me, New MidiNoteReceivedEventArgs(New MidiNote(e.MidiMessage)))
+        Try
+            RaiseEvent NoteReceived(Me, New MidiNoteReceivedEventArgs(New MidiNote(e.MidiMessage)))
+        Catch ex As Exception
+            RaiseEvent MidiError(Me, New MidiErrorEventArgs(Name, ex))
+        End Try
 
     End Sub
     ''' <summary>

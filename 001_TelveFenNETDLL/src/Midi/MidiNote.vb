@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Namespace Midi
+Namespace Actionners.Midi
 
 ''' <summary>
 ''' Object representation of Midi Notes
@@ -79,7 +79,7 @@ Public Class MidiNote
     ''' <param name="keyOrControlNumber">Value of the note for Key</param>
     ''' <param name="controllerValueOrVelocity">Value of the note for function CC or Velocity</param>
     ''' <remarks></remarks>
-    Public Sub New(ByVal chan As Midi.Types.Channel, ByVal func As Types.Func, ByVal keyOrControlNumber As Byte, Optional ByVal controllerValueOrVelocity As Byte = 0S)
+    Public Sub New(ByVal chan As Channel, ByVal func As Func, ByVal keyOrControlNumber As Byte, Optional ByVal controllerValueOrVelocity As Byte = 0S)
 
         ' Channel and Function each keep the other nibble of _Data0, so their order does not
         ' matter. Channel 2 with function value 9 gives &H92.
@@ -93,18 +93,18 @@ Public Class MidiNote
     End Sub
 
     ''' <summary>
-    ''' Access to Midi note function (decoding from _Data0 to Midi.Types.Func)
+    ''' Access to Midi note function (decoding from _Data0 to Midi.Func)
     ''' </summary>
-    ''' <value>Set Midi.Types.Func</value>
-    ''' <returns>Get Midi.Types.Func</returns>
+    ''' <value>Set Midi.Func</value>
+    ''' <returns>Get Midi.Func</returns>
     ''' <remarks></remarks>
-    Public Property [Function]() As Types.Func
+    Public Property [Function]() As Func
         Get
             ' Function is the high nibble of the status byte and Channel the low one, so &HB3
             ' gives function 11 and channel 3.
-            Return CType((_Data0 >> 4S) And &HFS, Types.Func)
+            Return CType((_Data0 >> 4S) And &HFS, Func)
         End Get
-        Set(ByVal Value As Types.Func)
+        Set(ByVal Value As Func)
             ' Clear the function nibble while keeping the channel, then OR in the new nibble. Only
             ' the low 4 bits of Value survive, so 18 is stored as 2.
             _Data0 = CType((_Data0 And &HFS), Byte)
@@ -113,16 +113,16 @@ Public Class MidiNote
     End Property
 
     ''' <summary>
-    ''' Access to Midi note Chanel (decoding from _Data0 to Midi.Types.Channel)
+    ''' Access to Midi note Chanel (decoding from _Data0 to Channel)
     ''' </summary>
-    ''' <value>Set Midi.Types.Channel</value>
-    ''' <returns>Get Midi.Types.Channel</returns>
+    ''' <value>Set Channel</value>
+    ''' <returns>Get Channel</returns>
     ''' <remarks></remarks>
-    Public Property Channel() As Midi.Types.Channel
+    Public Property Channel() As Channel
         Get
-            Return CType((_Data0 And &HFS), Midi.Types.Channel)
+            Return CType((_Data0 And &HFS), Channel)
         End Get
-        Set(ByVal Value As Midi.Types.Channel)
+        Set(ByVal Value As Channel)
             ' Same for the channel: bits above the low 4 are dropped, and the function nibble is
             ' kept.
             _Data0 = CType((_Data0 And &HF0S), Byte)
@@ -267,11 +267,11 @@ Public Class MidiNote
         ' CC shows the control number and value, and note on/off show key and velocity. Other
         ' functions show the raw data bytes, and the channel is appended in parentheses.
         Select Case Me.Function
-            Case Types.Func.ControlChange
+            Case Func.ControlChange
                 DataString = DataString & "CC:    " & " CM= " & ControlNumber & " CV= " & ControlValue
-            Case Types.Func.NoteOff, Types.Func.NoteOn
-                DataString = DataString & CType(Microsoft.VisualBasic.IIf(Me.Function = Types.Func.NoteOff, "Not Off:", "Not On:"), String).ToString & " Key=" & ControlNumber & " Vel=" & ControlValue
-            Case Types.Func.None
+            Case Func.NoteOff, Func.NoteOn
+                DataString = DataString & CType(Microsoft.VisualBasic.IIf(Me.Function = Func.NoteOff, "Not Off:", "Not On:"), String).ToString & " Key=" & ControlNumber & " Vel=" & ControlValue
+            Case Func.None
                 DataString = DataString & "Func: None" & " D1=" & ControlNumber & " D2=" & ControlValue
             Case Else
                 DataString = DataString & "Func: " & FunctionString & " D1=" & ControlNumber & " D2=" & ControlValue

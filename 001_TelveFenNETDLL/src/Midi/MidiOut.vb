@@ -1,4 +1,4 @@
-Namespace Midi
+Namespace Actionners.Midi
 
 Public Class MidiOut
     Inherits TelveFenNET_DLL.ItemBase
@@ -33,11 +33,11 @@ Public Class MidiOut
     End Sub
 
 
-    Public Event Connected As EventHandler(Of EventArgs)
+    Public Event Connected As EventHandler(Of MidiConnectedEventArgs)
 
-    Public Event ConnectionError As EventHandler(Of MidiConnectionErrorEventArgs)
+    Public Event ConnectionError As EventHandler(Of MidiErrorEventArgs)
 
-    Public Event Disconnected As EventHandler(Of MidiDisconnectedErrorEventArgs)
+    Public Event Disconnected As EventHandler(Of MidiDisconnectedEventArgs)
 
 
     <Security.Permissions.EnvironmentPermission(Security.Permissions.SecurityAction.LinkDemand, Unrestricted:=True)> _
@@ -48,10 +48,10 @@ Public Class MidiOut
         Catch ex
             ' A failed connect is reported through ConnectionError rather than thrown to the
             ' caller.
-            RaiseEvent ConnectionError(Me, New MidiConnectionErrorEventArgs(New MidiConnectionErrorException("Unable to connect MidiOut.", ex)))
+            RaiseEvent ConnectionError(Me, New MidiErrorEventArgs(name, New MidiConnectionErrorException("Unable to connect MidiOut.", ex)))
         End Try
-        SetName(name)
-        RaiseEvent Connected(Me, New EventArgs)
+        Me.Name = name
+        RaiseEvent Connected(Me, New MidiConnectedEventArgs(name))
     End Sub
 
     Public Sub Close()
@@ -59,7 +59,7 @@ Public Class MidiOut
             ' The name is captured before closing so Disconnected can report it.
             Dim n As String = Name
             MidiPort.Close()
-            RaiseEvent Disconnected(Me, New MidiDisconnectedErrorEventArgs(n))
+            RaiseEvent Disconnected(Me, New MidiDisconnectedEventArgs(n))
         End If
     End Sub
 

@@ -1,4 +1,4 @@
-Namespace Midi
+Namespace Actionners.Midi
 ''' <summary>
 ''' Port information class.
 ''' </summary>

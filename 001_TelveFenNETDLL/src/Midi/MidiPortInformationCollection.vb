@@ -1,4 +1,4 @@
-Namespace Midi
+Namespace Actionners.Midi
 ''' <summary>
 ''' Collection of midi port information class.
 ''' </summary>
@@ -17,6 +17,17 @@ Public Class MidiPortInformationCollection
     Public Sub New(ByVal name As String)
         MyBase.New(name)
     End Sub
+
+    Public Overrides Function Clone() As Object
+        Dim cloned As New MidiPortInformationCollection()
+        SyncLock SyncRoot
+            MyBase.CloneDataTo(cloned)
+            For Each port As MidiPortInformation In Me
+                cloned.Add(New MidiPortInformation(port.Name))
+            Next
+        End SyncLock
+        Return cloned
+    End Function
 
 End Class
 End Namespace

@@ -478,7 +478,7 @@ Namespace Actionners.Composants
                                         .Enabled = False
                                         .Mode = ExtTimer.TimerType.One
                                         .TimerEvents.Add(New ExtTimerEvent(EventType.Start, 64)) 'avant de passer en mode start
-                                        .TimerEvents.Add(New ExtTimerEvent(EventType.Stop)) 'puis stop
+                                        .TimerEvents.Add(New ExtTimerEvent(EventType.Stop, 0)) 'puis stop
                                         .Parent = Me
                                         .Enabled = True
                                     End With
@@ -687,7 +687,7 @@ Namespace Actionners.Composants
                     If ((eventsToSend And SendStateType.Min) <> 0) Or ((forcedEvents And SendStateType.Min) <> 0) Then
                         'si l'envoie de Note Min est autorisé
                         For Each NoteEv In _NotesOut.FindAll(EventType.Min)
-                            SendChangeEvent(EventType.Min, NoteEv.ToMidiNote(Me), _Value - OldValue, speed)
+                            SendChangeEvent(EventType.Min, NoteEv.ToMidiNote(Me), CInt(_Value) - OldValue, speed)
                         Next
                         SyncLock _TimerOnStopLock
                             If (_TimerOnStop IsNot Nothing) Then

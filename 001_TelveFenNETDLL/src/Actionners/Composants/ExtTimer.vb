@@ -787,8 +787,8 @@ Public Class ExtTimerEventCollection
         SyncLock SyncRoot
             CloneDataTo(New_ExTimerEventCollection) 'ItemBaseCollection.cloneData
             ' Each event is cloned, so the copy shares no ExtTimerEvent with the source.
-            For Each item In Me
-                New_ExTimerEventCollection.Add(item.Clone())
+            For Each item As ExtTimerEvent In Me
+                New_ExTimerEventCollection.Add(CType(item.Clone(), ExtTimerEvent))
             Next
         End SyncLock
         Return New_ExTimerEventCollection

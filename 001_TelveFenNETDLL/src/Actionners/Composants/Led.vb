@@ -53,19 +53,19 @@ Namespace Actionners.Composants
             Me._ValueResolution = Me._MaxValue
             Me._IsEndless = False
 
-            ' Outgoing Min and Max events on note 0, all channels, comparing the component value
+            ' Outgoing Min and Max events on note 0, channel 1, comparing the component value
             ' with the note velocity.
             With Me._NotesOut
-                Call .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.None, Midi.Channel.All, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-                Call .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.None, Midi.Channel.All, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                Call .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                Call .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
             End With
 
             ' The two incoming tests are complementary on the same note. With A being the MIDI
             ' middle value, a velocity below it matches Min and switches off. A velocity at or
             ' above it matches Max and switches on.
             With Me._NotesIn
-                Call .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.All, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMiddleValue, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-                Call .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.All, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMiddleValue, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                Call .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMiddleValue, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                Call .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMiddleValue, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
             End With
 
             ' These names are the keys of the two collections added below and looked up by Item,

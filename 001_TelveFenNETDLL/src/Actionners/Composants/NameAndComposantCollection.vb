@@ -1,25 +1,16 @@
 Imports System
 Imports System.Xml.Serialization
 
-
-Namespace Actionners
+Namespace Actionners.Composants
 
     ''' <summary>
-    ''' Collects the seven events of every binding it holds and re-raises them, so a listener
+    ''' Collects the Change events of every binding it holds and re-raises them, so a listener
     ''' subscribes in one place.
     ''' </summary>
     <Serializable()> _
     Public Class NameAndComposantCollection : Inherits ItemBaseCollection(Of NameAndComposant)
 
-
-        Public Event MaxValueEvent As EventHandler(Of NameAndComposantChangeEventArgs)
-        Public Event MinValueEvent As EventHandler(Of NameAndComposantChangeEventArgs)
-
-        Public Event Start As EventHandler(Of NameAndComposantChangeEventArgs)
         Public Event Change As EventHandler(Of NameAndComposantChangeEventArgs)
-        Public Event Up As EventHandler(Of NameAndComposantChangeEventArgs)
-        Public Event Down As EventHandler(Of NameAndComposantChangeEventArgs)
-        Public Event [Stop] As EventHandler(Of NameAndComposantChangeEventArgs)
 
         Public Sub New()
             MyBase.New("(NameAndComposantCollection)")
@@ -49,12 +40,6 @@ Namespace Actionners
                 ' Handlers are attached only after the base add succeeds, so a failed add leaves
                 ' no subscription.
                 AddHandler nameAndComposant.Change, AddressOf Me.Composant_OnChange
-                AddHandler nameAndComposant.Up, AddressOf Me.Composant_OnUp
-                AddHandler nameAndComposant.Down, AddressOf Me.Composant_OnDown
-                AddHandler nameAndComposant.Start, AddressOf Me.Composant_OnStart
-                AddHandler nameAndComposant.Stop, AddressOf Me.Composant_OnStop
-                AddHandler nameAndComposant.MinValueEvent, AddressOf Me.Composant_OnMin
-                AddHandler nameAndComposant.MaxValueEvent, AddressOf Me.Composant_OnMax
             End If
         End Sub
 
@@ -68,12 +53,6 @@ Namespace Actionners
                 Dim nameAndComposant As NameAndComposant = Me.Item(name)
                 If MyBase.Remove(nameAndComposant.Name) Then
                     RemoveHandler nameAndComposant.Change, AddressOf Me.Composant_OnChange
-                    RemoveHandler nameAndComposant.Up, AddressOf Me.Composant_OnUp
-                    RemoveHandler nameAndComposant.Down, AddressOf Me.Composant_OnDown
-                    RemoveHandler nameAndComposant.Start, AddressOf Me.Composant_OnStart
-                    RemoveHandler nameAndComposant.Stop, AddressOf Me.Composant_OnStop
-                    RemoveHandler nameAndComposant.MinValueEvent, AddressOf Me.Composant_OnMin
-                    RemoveHandler nameAndComposant.MaxValueEvent, AddressOf Me.Composant_OnMax
                     Return True
                 Else
                     Return False
@@ -81,6 +60,17 @@ Namespace Actionners
             Else
                 Return False
             End If
+        End Function
+
+        Public Overrides Function Clone() As Object
+            Dim cloned As New NameAndComposantCollection()
+            SyncLock SyncRoot
+                MyBase.CloneDataTo(cloned)
+                For Each item As NameAndComposant In Me
+                    cloned.Add(CType(item.Clone, NameAndComposant))
+                Next
+            End SyncLock
+            Return cloned
         End Function
 
 #Region "events"
@@ -91,30 +81,6 @@ Namespace Actionners
         ''' </summary>
         Private Sub Composant_OnChange(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
             RaiseEvent Change(sender, e)
-        End Sub
-
-        Private Sub Composant_OnUp(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent Up(sender, e)
-        End Sub
-
-        Private Sub Composant_OnDown(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent Down(sender, e)
-        End Sub
-
-        Private Sub Composant_OnMax(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent MaxValueEvent(sender, e)
-        End Sub
-
-        Private Sub Composant_OnMin(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent MinValueEvent(sender, e)
-        End Sub
-
-        Private Sub Composant_OnStart(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent Start(sender, e)
-        End Sub
-
-        Private Sub Composant_OnStop(ByVal sender As Object, ByVal e As NameAndComposantChangeEventArgs)
-            RaiseEvent [Stop](sender, e)
         End Sub
 
 #End Region

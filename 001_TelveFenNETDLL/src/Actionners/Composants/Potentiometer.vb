@@ -1,4 +1,4 @@
-Namespace Actionners
+Namespace Actionners.Composants
 ''' <summary>
 ''' A Composant holding a value that mirrors a linked physical pot. With soft takeover on, if the
 ''' physical pot moves while this control is disabled, its changes still update the value but send
@@ -79,7 +79,8 @@ Public Class Potentiometer
     End Sub
 
     Public Sub New(ByVal name As String, Optional ByVal KeyChange As Byte = 0S, Optional ByVal Parent As ItemBase = Nothing)
-        MyBase.New(ComposantType.Potentiometer, name, Parent)
+        MyBase.New(name)
+        If Parent IsNot Nothing Then Me.Parent = Parent
 
         'Delete in clone
         _DateOfLastRealComposantEvent = #12:00:00 AM#
@@ -100,10 +101,10 @@ Public Class Potentiometer
         With _NotesOut
             ' _NotesOut and _NotesIn get the same Change condition: control change number
             ' KeyChange on channel 0, with the control value compared to the note's velocity.
-            .Add(New NoteEvent(NoteEvent.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Types.Channel.chan0, KeyChange, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity))
+            .Add(New NoteEvent(EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, KeyChange, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity))
         End With
         With _NotesIn
-            .Add(New NoteEvent(NoteEvent.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Types.Channel.chan0, KeyChange, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity))
+            .Add(New NoteEvent(EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, KeyChange, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity))
         End With
 
         'Set the value after note created (set middle pot on no actionners)
@@ -271,7 +272,7 @@ Public Class Potentiometer
     ''' <param name="e">A ComposantChangeEventArgs that contains the event data.</param>
     ''' <remarks>Link potentiometer Change event to MIDINote with soft take over.
     ''' Allow only changes an output = input and input = output</remarks>
-    Private Sub _LinkedComposant_Change(ByVal sender As Object, ByVal e As ComposantChangeEventArgs) Handles _LinkedComposant.Change
+    Private Sub _LinkedComposant_Change(ByVal sender As Object, ByVal e As ComposantChangeEventArgs) Handles _LinkedComposant.LinkedComposantChange
 
         ' While enabled, each physical move is timestamped. _Parent_ReceivedMidiNoteIn then skips
         ' incoming notes until 0.2 second has passed since the last move.
@@ -299,9 +300,9 @@ Public Class Potentiometer
     ''' Catch the Incomming note from midi to send it to the linked (Potentiometer) composant when composant reveive a note (software input)
     ''' </summary>
     ''' <param name="sender">Source of the event.</param>
-    ''' <param name="e">A ItemBaseReceivedMidiNoteEventArgs that contains the event data.</param>
+    ''' <param name="e">A ComposantReceivedMidiNoteEventArgs that contains the event data.</param>
     ''' <remarks></remarks>
-    Private Sub _Parent_ReceivedMidiNoteIn(ByVal sender As Object, ByVal e As ItemBaseReceivedMidiNoteEventArgs) Handles _Parent.ReceivedMidiNoteIn
+    Private Sub _Parent_ReceivedMidiNoteIn(ByVal sender As Object, ByVal e As ComposantReceivedMidiNoteEventArgs) Handles Me.ReceivedMidiNoteIn
 
         ' Only controls in input mode react to incoming notes.
         If IsInput = True Then
@@ -316,7 +317,7 @@ Public Class Potentiometer
             If Date.Now.Ticks - _date.Ticks > _DelayWithNoMidiNoteAccepted Then
                 ' Only ConditionAreFalse acts: the value is set from the note's velocity without
                 ' sending events.
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Change)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Change)
 
                     'Test if the midi note have to send this composant action
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
@@ -342,7 +343,7 @@ Public Class Potentiometer
 
                 ' The Min, Max, Up, Down, Start and Stop conditions follow the same pattern, each
                 ' calling its own action on ConditionAreFalse.
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Min)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Min)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -362,7 +363,7 @@ Public Class Potentiometer
                     End Select
 
                 Next
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Max)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Max)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -383,7 +384,7 @@ Public Class Potentiometer
 
                 Next
 
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Up)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Up)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -403,7 +404,7 @@ Public Class Potentiometer
                     End Select
 
                 Next
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Down)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Down)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -423,7 +424,7 @@ Public Class Potentiometer
                     End Select
 
                 Next
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Start)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Start)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -443,7 +444,7 @@ Public Class Potentiometer
                     End Select
 
                 Next
-                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(NoteEvent.EventType.Stop)
+                For Each NoteCondition As NoteEvent In _NotesIn.FindAll(EventType.Stop)
 
                     TestNoteResult = NoteCondition.Compare(Me, e.NewNote, 0)
 
@@ -471,9 +472,9 @@ Public Class Potentiometer
                     ' physical pot stands against the new value, so the pot must catch up to it.
                     ' Example: value 100 with the pot at 20 gives MoveDown, and with dead zone 5
                     ' the pot takes over again at 95.
-                    If _Value > _LinkedComposant.Value Then
+                    If _Value > _LinkedComposant.Composant.Value Then
                         _IsMovedWhileDisabled = IsMovedWhileDisabledType.MoveDown
-                    ElseIf _Value < _LinkedComposant.Value Then
+                    ElseIf _Value < _LinkedComposant.Composant.Value Then
                         _IsMovedWhileDisabled = IsMovedWhileDisabledType.MoveUp
                     Else
                         _IsMovedWhileDisabled = IsMovedWhileDisabledType.NoMove
@@ -488,6 +489,16 @@ Public Class Potentiometer
     End Sub
 
 #End Region
+
+    Public Overrides Function Clone() As Object
+        Dim p As New Potentiometer
+        SyncLock Me.SyncRoot
+            Me.CloneDataTo(p)
+            p._SoftTakeover = Me._SoftTakeover
+            p._SoftTakeOverDeadZone = Me._SoftTakeOverDeadZone
+        End SyncLock
+        Return (p)
+    End Function
 
 End Class
 End Namespace

@@ -57,13 +57,14 @@ Namespace Controllers
             _PluginName = pluginName
             _UniqueIdentifier = uniqueIdentifier
 
+            ' All four exist before any gets its parent: setting a parent looks at VirtualComposants.
             _Options = New ControllerOptionCollection("Options")
-            _Options.Parent = Me
             _Presets = New ControllerPresetCollection("Presets")
-            _Presets.Parent = Me
             _RealComposants = New ComposantCollection("RealComposants")
-            _RealComposants.Parent = Me
             _VirtualComposants = New ComposantCollection("VirtualComposants")
+            _Options.Parent = Me
+            _Presets.Parent = Me
+            _RealComposants.Parent = Me
             _VirtualComposants.Parent = Me
         End Sub
 
@@ -110,28 +111,28 @@ Namespace Controllers
             End Set
         End Property
 
-        <Browsable(False)> _
+        <XmlArray(), Browsable(False)> _
         Public ReadOnly Property Options() As ControllerOptionCollection
             Get
                 Return _Options
             End Get
         End Property
 
-        <Browsable(False)> _
+        <XmlArray(), Browsable(False)> _
         Public ReadOnly Property Presets() As ControllerPresetCollection
             Get
                 Return _Presets
             End Get
         End Property
 
-        <Browsable(False)> _
+        <XmlArray(), Browsable(False)> _
         Public ReadOnly Property RealComposants() As ComposantCollection
             Get
                 Return _RealComposants
             End Get
         End Property
 
-        <Browsable(False)> _
+        <XmlArray(), Browsable(False)> _
         Public ReadOnly Property VirtualComposants() As ComposantCollection
             Get
                 Return _VirtualComposants

@@ -53,7 +53,7 @@ Namespace Actionners.Composants
         End Property
 
         Private Sub FindComposant()
-            If _Composant Is Nothing AndAlso _CompPath.Length <> 0 Then
+            If _Composant Is Nothing AndAlso Len(_CompPath) <> 0 Then
                 _Composant = TryCast(RootItemBase.GetChildItemBase(_CompPath), Composant)
             End If
         End Sub

@@ -550,9 +550,9 @@ Module CommandLine
 
     Private Sub ContOnPlugStateChanged(ByVal sender As Object, ByVal e As ControllerPlugStateChangedEventArgs) Handles _conts.ContPlugStateChanged
         Select Case e.NewPlugState
-            Case PlugStateType.Plug
+            Case PlugStateType.IsPlug
                 AddInfos(CType(sender, Controller), "Is Plug!")
-            Case PlugStateType.Unplug
+            Case PlugStateType.IsUnplug
                 AddInfos(CType(sender, Controller), "Is Unplug!")
         End Select
     End Sub

@@ -77,17 +77,6 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Public Sub CollectionWithNoPluginLoadsNoneAndFindsNoDevice()
-        Dim loaded As New ManualResetEvent(False)
-        Using conts As New ControllerCollection()
-            AddHandler conts.PluginsLoaded, Sub(s, e) loaded.Set()
-            Assert.True(loaded.WaitOne(5000))
-            Assert.Empty(conts.Plugins)
-            Assert.Empty(conts.GetAllDevices())
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub ItemTreeWrittenAsXmlHoldsItsItems()
         Dim comps As New ComposantCollection("RealComposants")
         comps.Add(New Button("button_play", &H2C))

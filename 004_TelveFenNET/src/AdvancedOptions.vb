@@ -284,15 +284,15 @@ Public Class AdvancedOptions
                     Dim StrNote As String = ""
                     With NoteEv
                         ' NoteOnly is True for the outgoing list. For example, a Note On with key
-                        ' 60 and source A distance reads "When Event=<mode> send Note On Key=60
-                        ' <channel> Velocity:distance Channel=<channel>", with the channel
-                        ' appearing twice. With NoteFunc none the sentence ends after the
+                        ' 60 and source A ComposantValue reads "When Event=<mode> send Note On Key=60
+                        ' <channel> Velocity:ComposantValue Channel=<channel>", with the channel
+                        ' appearing twice. With NoteFunc NoMidiNote the sentence ends after the
                         ' bracketed text.
                         If NoteOnly Then
                             ' "g" on an enum value gives the member name.
                             StrNote &= "When Event=" + .EventMode.ToString("g") & " send "
                             Select Case .NoteFunc
-                                Case NoteEvent.NoteFuncType.none
+                                Case NoteEvent.NoteFuncType.NoMidiNote
                                     StrNote &= "[Event only with no midi note]"
                                 Case NoteEvent.NoteFuncType.NoteOn
                                     StrNote &= "Note On"
@@ -304,35 +304,35 @@ Public Class AdvancedOptions
                                     StrNote &= " Key=" & .KeyOrControlNumber.ToString
                                     StrNote &= " " + .Channel.ToString("g")
                                     StrNote &= " Velocity:"
-                                Case NoteEvent.NoteFuncType.controlchange
+                                Case NoteEvent.NoteFuncType.ControlChange
                                     StrNote &= "ControlChange="
                                     StrNote &= .KeyOrControlNumber.ToString()
                                     StrNote &= " " + .Channel.ToString("g")
                                     StrNote &= " Value="
                             End Select
                             Select Case .NoteFunc
-                                Case NoteEvent.NoteFuncType.none
+                                Case NoteEvent.NoteFuncType.NoMidiNote
                                 Case Else
                                     Select Case .CompareSourceA
-                                        Case Is = NoteEvent.CompareSourceType.distance
+                                        Case Is = NoteEvent.CompareSourceType.ComposantValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.direction
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMinValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.gridposition
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMiddleValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionR
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMaxValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionS
+                                        Case Is = NoteEvent.CompareSourceType.ComposantDeltaValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionT
+                                        Case Is = NoteEvent.CompareSourceType.MidiNoteVelocity
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridShape
+                                        Case Is = NoteEvent.CompareSourceType.MidiMinValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.Property
+                                        Case Is = NoteEvent.CompareSourceType.MidiMiddleValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.units
+                                        Case Is = NoteEvent.CompareSourceType.MidiMaxValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.NewValue
+                                        Case Is = NoteEvent.CompareSourceType.Value
                                             StrNote &= .Value.ToString & "(Direct Value)"
                                         ' ToString("g") on an enum value with no named member
                                         ' gives its number, so unexpected sources show as
@@ -341,10 +341,10 @@ Public Class AdvancedOptions
                                             StrNote &= "[Unknown: " & .CompareSourceA.ToString("g") & "]"
                                     End Select
                                     Select Case .SpeedUseModeSourceA
-                                        Case NoteEvent.SpeedUseType.none
-                                        Case NoteEvent.SpeedUseType.add
+                                        Case NoteEvent.SpeedUseType.None
+                                        Case NoteEvent.SpeedUseType.AddSpeed
                                             StrNote &= " and add composant speed to value"
-                                        Case NoteEvent.SpeedUseType.substract
+                                        Case NoteEvent.SpeedUseType.SoustractSpeed
                                             StrNote &= " and soustract composant speed to value"
                                         Case Else
                                             StrNote &= " [Use Speed Unknown Mode: " & .SpeedUseModeSourceA.ToString("g") & "]"
@@ -354,12 +354,12 @@ Public Class AdvancedOptions
 
                         Else
                             ' For example, an incoming line reads "When receive Note (Note On
-                            ' Key=60 Channel=<channel>), if distance>=units then Event=<mode>".
-                            ' NewValue on either side prints the event's Value followed by
+                            ' Key=60 Channel=<channel>), if ComposantValue>=MidiMaxValue then Event=<mode>".
+                            ' Value on either side prints the event's Value followed by
                             ' "(Direct Value)".
                             StrNote &= "When receive Note ("
                             Select Case .NoteFunc
-                                Case NoteEvent.NoteFuncType.none
+                                Case NoteEvent.NoteFuncType.NoMidiNote
                                     StrNote &= "[Event only with no midi note]"
                                 Case NoteEvent.NoteFuncType.NoteOn
                                     StrNote &= "Note On"
@@ -373,7 +373,7 @@ Public Class AdvancedOptions
                                     StrNote &= " Channel=" + .Channel.ToString("g")
                                     StrNote &= ")"
                                     StrNote &= " if "
-                                Case NoteEvent.NoteFuncType.controlchange
+                                Case NoteEvent.NoteFuncType.ControlChange
                                     StrNote &= "ControlChange="
                                     StrNote &= .KeyOrControlNumber.ToString()
                                     StrNote &= " Channel=" + .Channel.ToString("g")
@@ -381,70 +381,70 @@ Public Class AdvancedOptions
                                     StrNote &= " if "
                             End Select
                             Select Case .NoteFunc
-                                Case NoteEvent.NoteFuncType.none
+                                Case NoteEvent.NoteFuncType.NoMidiNote
                                     StrNote &= "[No Midi Note]"
                                 Case Else
                                     Select Case .CompareSourceA
-                                        Case Is = NoteEvent.CompareSourceType.distance
+                                        Case Is = NoteEvent.CompareSourceType.ComposantValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.direction
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMinValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.gridposition
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMiddleValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionR
+                                        Case Is = NoteEvent.CompareSourceType.ComposantMaxValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionS
+                                        Case Is = NoteEvent.CompareSourceType.ComposantDeltaValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridPositionT
+                                        Case Is = NoteEvent.CompareSourceType.MidiNoteVelocity
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.GridShape
+                                        Case Is = NoteEvent.CompareSourceType.MidiMinValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.Property
+                                        Case Is = NoteEvent.CompareSourceType.MidiMiddleValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.units
+                                        Case Is = NoteEvent.CompareSourceType.MidiMaxValue
                                             StrNote &= .CompareSourceA.ToString("g")
-                                        Case Is = NoteEvent.CompareSourceType.NewValue
+                                        Case Is = NoteEvent.CompareSourceType.Value
                                             StrNote &= .Value.ToString & "(Direct Value)"
                                         Case Else
                                             StrNote &= "[Unknown: " & .CompareSourceA.ToString("g") & "]"
                                     End Select
                             End Select
                             Select Case .Operation
-                                Case Is = NoteEvent.OperationType.equal
+                                Case Is = NoteEvent.OperationType.AEqualB
                                     StrNote &= "="
-                                Case Is = NoteEvent.OperationType.superior_or_EqualTo
+                                Case Is = NoteEvent.OperationType.AGreaterOrEqualThanB
                                     StrNote &= ">="
-                                Case Is = NoteEvent.OperationType.superiorTo
+                                Case Is = NoteEvent.OperationType.AGreaterThanB
                                     StrNote &= ">"
-                                Case Is = NoteEvent.OperationType.inferior_or_EqualTo
+                                Case Is = NoteEvent.OperationType.ALessOrEqualThanB
                                     StrNote &= "<="
-                                Case Is = NoteEvent.OperationType.inferiorTo
+                                Case Is = NoteEvent.OperationType.ALessThanB
                                     StrNote &= "<"
-                                Case Is = NoteEvent.OperationType.different
+                                Case Is = NoteEvent.OperationType.AIsDifferentFromB
                                     StrNote &= "<>"
                                 Case Else
                                     StrNote &= "(?)" & .Operation.ToString("g")
                             End Select
                             Select Case .CompareSourceB
-                                Case Is = NoteEvent.CompareSourceType.distance
+                                Case Is = NoteEvent.CompareSourceType.ComposantValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.direction
+                                Case Is = NoteEvent.CompareSourceType.ComposantMinValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.gridposition
+                                Case Is = NoteEvent.CompareSourceType.ComposantMiddleValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.GridPositionR
+                                Case Is = NoteEvent.CompareSourceType.ComposantMaxValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.GridPositionS
+                                Case Is = NoteEvent.CompareSourceType.ComposantDeltaValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.GridPositionT
+                                Case Is = NoteEvent.CompareSourceType.MidiNoteVelocity
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.GridShape
+                                Case Is = NoteEvent.CompareSourceType.MidiMinValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.Property
+                                Case Is = NoteEvent.CompareSourceType.MidiMiddleValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.units
+                                Case Is = NoteEvent.CompareSourceType.MidiMaxValue
                                     StrNote &= .CompareSourceB.ToString("g")
-                                Case Is = NoteEvent.CompareSourceType.NewValue
+                                Case Is = NoteEvent.CompareSourceType.Value
                                     StrNote &= .Value.ToString & "(Direct Value)"
                                 Case Else
                                     StrNote &= "[Unknown: " & .CompareSourceB.ToString("g") & "]"

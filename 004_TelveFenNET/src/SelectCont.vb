@@ -840,9 +840,9 @@ Public Class SelectCont
     ''' </summary>
     Private Sub ContOnPlugStateChanged(ByVal sender As Object, ByVal e As Controllers.ControllerPlugStateChangedEventArgs) Handles _Conts.ContPlugStateChanged
         Select Case e.NewPlugState
-            Case Controllers.PlugStateType.unplug
+            Case Controllers.PlugStateType.IsUnplug
                 AddInfos(e.Controller, "Unplug!")
-            Case Controllers.PlugStateType.plug
+            Case Controllers.PlugStateType.IsPlug
         End Select
         RefreshState()
     End Sub
@@ -1074,7 +1074,7 @@ Public Class SelectCont
                                         Select Case cont.State
                                             Case Controllers.Controller.StateType.Connected, Controllers.Controller.StateType.Connecting
                                                 .Enabled = False
-                                            Case Controllers.Controller.StateType.Unplug
+                                            Case Controllers.Controller.StateType.Disconnected
                                                 If _Conts.ControllersWaitingForAutoConnect.ContainsKey(cont.Name) Then
                                                     .Enabled = False
                                                 Else
@@ -1188,7 +1188,7 @@ Public Class SelectCont
                                     Me.ControllerConnectToolStripMenuItem.Enabled = False
                                     Me.ControllerOptionsToolStripMenuItem.Enabled = False
                                     Me.LblCurrentState.Text = Current.State.ToString("g")
-                                Case Controller.StateType.Unplug
+                                Case Controller.StateType.Disconnected
                                     If _Conts.ControllersWaitingForAutoConnect.ContainsKey(Current.Name) Then
                                         Me.Btn_Connect.Text = "Cancel AutoConnect"
                                         Me.ControllerConnectToolStripMenuItem.Text = "Cancel AutoConnect"
@@ -1204,9 +1204,9 @@ Public Class SelectCont
                                         Me.ControllerOptionsToolStripMenuItem.Enabled = True
                                         Me.LblCurrentState.Text = Current.State.ToString("g")
                                     End If
-                                Case Controller.StateType.Disposing
-                                    Me.Btn_Connect.Text = Controller.StateType.Disposing.ToString("g")
-                                    Me.ControllerConnectToolStripMenuItem.Text = Controller.StateType.Disposing.ToString("g")
+                                Case Controller.StateType.Disconnecting
+                                    Me.Btn_Connect.Text = Controller.StateType.Disconnecting.ToString("g")
+                                    Me.ControllerConnectToolStripMenuItem.Text = Controller.StateType.Disconnecting.ToString("g")
                                     Me.Btn_Connect.Enabled = False
                                     Me.ControllerConnectToolStripMenuItem.Enabled = False
                                     Me.ControllerOptionsToolStripMenuItem.Enabled = False
@@ -1216,14 +1216,14 @@ Public Class SelectCont
                             Me.ControllerAutoConnectToolStripMenuItem.Checked = Current.AutoReconnect
                         End SyncLock
                     Else
-                        ' The name is detected but not yet in _Conts. It is shown as unplugged
+                        ' The name is detected but not yet in _Conts. It is shown as disconnected
                         ' with Connect enabled, because Controller_Connect adds it through
                         ' AddCurrentControllerToCollection.
                         Me.Menu_ControllerToolStripMenuItem.Enabled = True
                         Me.Btn_Connect.Text = "Connect"
                         Me.Btn_Connect.Enabled = True
                         Me.Btn_Connect.Visible = True
-                        Me.LblCurrentState.Text = Controller.StateType.Unplug.ToString("g")
+                        Me.LblCurrentState.Text = Controller.StateType.Disconnected.ToString("g")
                         Me.ControllerConnectToolStripMenuItem.Text = "Connect"
                         Me.ControllerConnectToolStripMenuItem.Enabled = True
                         Me.ControllerOptionsToolStripMenuItem.Enabled = True
@@ -1488,8 +1488,8 @@ Public Class SelectCont
 
     ''' <summary>
     ''' Connect and disconnect are a single toggle chosen by state. Connected or Connecting
-    ''' disconnects. Unplug either cancels a pending auto-connect or connects. Disposing connects.
-    ''' At startup the restored controller is passed in as Cont.
+    ''' disconnects. Disconnected either cancels a pending auto-connect or connects.
+    ''' Disconnecting connects. At startup the restored controller is passed in as Cont.
     ''' </summary>
     Private Sub Controller_Connect(Optional ByVal Cont As Controller = Nothing)
         Dim Current As Controller
@@ -1520,7 +1520,7 @@ Public Class SelectCont
                             AddErrorInfos(Current, "Error on Disconnect Cont[" & Current.Name & "]")
                             Exit Sub
                         End If
-                    Case Controller.StateType.Unplug
+                    Case Controller.StateType.Disconnected
                         If _Conts.ControllersWaitingForAutoConnect.ContainsKey(Current.Name) Then
                             AddInfos(Current, "Cancel AutoConnecting[" & Current.Name & "]")
                             _Conts.CancelAutoConnect(Current.Name)
@@ -1536,7 +1536,7 @@ Public Class SelectCont
                             End Try
                             If Not ContState Then AddErrorInfos(Current, "Error on Connecting Cont[" & Current.Name & "]")
                         End If
-                    Case Controller.StateType.Disposing
+                    Case Controller.StateType.Disconnecting
                         AddInfos(Current, "Connecting Cont[" & Current.Name & "]")
                         Dim ContState As Boolean
                         Try

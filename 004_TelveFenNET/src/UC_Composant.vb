@@ -246,14 +246,14 @@ Public Class UC_Composant
             _value = IIf(DirectCast(sender, Button).IsPressed, "Pressed", "Released").ToString
         ElseIf sender.GetType.Equals(GetType(Encoder)) Or sender.GetType.Equals(GetType(Potentiometer)) Then
             Select Case e.Event
-                Case Composant.EventType.PotentiometerValueChanged
+                Case Composant.EventType.Up
                     ' Values are shown in hex, e.g. Value 64 with delta 2 gives "40 (+2)".
                     _value = sender.Value.ToString("X") & " (+" & CType(e.DeltaValue, Int32).ToString("X") & ")"
-                Case Composant.EventType.PotentiometerLastValue
+                Case Composant.EventType.Down
                     ' The delta is printed as its absolute value after a minus sign, e.g. Value 61
                     ' with delta -3 gives "3D (-3)".
                     _value = sender.Value.ToString("X") & " (-" & Math.Abs(CType(e.DeltaValue, Int32)).ToString("X") & ")"
-                Case Composant.EventType.PotentiometerValueChanging
+                Case Composant.EventType.Change
 
                     If e.DeltaValue >= 0 Then
                         _value = sender.Value.ToString("X") & " (+" & CType(e.DeltaValue, Int32).ToString("X") & ")"
@@ -275,7 +275,7 @@ Public Class UC_Composant
             NoteValue = " (Note: " & e.NewNote.ToString & ")"
 
         End If
-        ' An empty value drops the colon, e.g. "PotentiometerValueChanged: 40 (+2)" versus a bare
+        ' An empty value drops the colon, e.g. "Up: 40 (+2)" versus a bare
         ' event name, followed by the note text when there is one.
         _msgQueueContMsg.Enqueue(New DateAndMessage(e.Event.ToString("g") & IIf(_value.Length = 0, "", ": " & _value).ToString & NoteValue))
     End Sub

@@ -414,9 +414,9 @@ Public Class KDJ500
                     ' added afterwards and keep their own notes.
                     With rc
                         .NotesIn.Clear()
-                        .NotesIn.Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.SetLed, Channel.Channel1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.Equal, NoteEvent.CompareSourceType.ComposantMax, 0))
+                        .NotesIn.Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoMidiNote, Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.ComposantMaxValue, 0))
                         .NotesOut.Clear()
-                        .NotesOut.Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.SetLed, Channel.Channel1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.Equal, NoteEvent.CompareSourceType.ComposantMax, 0))
+                        .NotesOut.Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoMidiNote, Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.ComposantMaxValue, 0))
                     End With
                 Next
 
@@ -425,7 +425,7 @@ Public Class KDJ500
                     'Synchro
                     '_SynchroBlinkAB
                     _SynchroBlinkAB = New ExtTimer("SynchroBlinkAB")
-                    _SynchroBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroBlinkAB.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroBlinkAB.TimerEvents
                         .Clear()
                         ' One cycle is 500 + 500 = 1000: on, then off.
@@ -435,7 +435,7 @@ Public Class KDJ500
                     .Add(_SynchroBlinkAB)
                     '_SynchroDoubleBlinkAB
                     _SynchroDoubleBlinkAB = New ExtTimer("SynchroDoubleBlinkAB")
-                    _SynchroDoubleBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroDoubleBlinkAB.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroDoubleBlinkAB.TimerEvents
                         .Clear()
                         ' Two short flashes then a long gap: 150 + 150 + 150 + 550 = 1000, the
@@ -448,7 +448,7 @@ Public Class KDJ500
                     .Add(_SynchroDoubleBlinkAB)
                     '_SynchroTripleBlinkAB
                     _SynchroTripleBlinkAB = New ExtTimer("SynchroTripleBlinkAB")
-                    _SynchroTripleBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroTripleBlinkAB.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroTripleBlinkAB.TimerEvents
                         .Clear()
                         ' Three flashes in 150 × 5 + 550 = 1300.
@@ -462,7 +462,7 @@ Public Class KDJ500
                     .Add(_SynchroTripleBlinkAB)
                     '_SynchroFourBlinkAB
                     _SynchroFourBlinkAB = New ExtTimer("SynchroFourBlinkAB")
-                    _SynchroFourBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroFourBlinkAB.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroFourBlinkAB.TimerEvents
                         .Clear()
                         ' Four flashes in 150 × 7 + 550 = 1600.
@@ -479,7 +479,7 @@ Public Class KDJ500
 
                     '_SynchroBlinkCD
                     _SynchroBlinkCD = New ExtTimer("SynchroBlinkCD")
-                    _SynchroBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroBlinkCD.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroBlinkCD.TimerEvents
                         .Clear()
                         ' The CD patterns use half the AB durations. Here 250 + 250 = 500,
@@ -490,7 +490,7 @@ Public Class KDJ500
                     .Add(_SynchroBlinkCD)
                     '_SynchroDoubleBlinkCD
                     _SynchroDoubleBlinkCD = New ExtTimer("SynchroDoubleBlinkCD")
-                    _SynchroDoubleBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroDoubleBlinkCD.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroDoubleBlinkCD.TimerEvents
                         .Clear()
                         ' 75 × 3 + 275 = 500, half of SynchroDoubleBlinkAB.
@@ -502,7 +502,7 @@ Public Class KDJ500
                     .Add(_SynchroDoubleBlinkCD)
                     '_SynchroTripleBlinkCD
                     _SynchroTripleBlinkCD = New ExtTimer("SynchroTripleBlinkCD")
-                    _SynchroTripleBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroTripleBlinkCD.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroTripleBlinkCD.TimerEvents
                         .Clear()
                         ' 75 × 5 + 275 = 650, half of SynchroTripleBlinkAB.
@@ -516,7 +516,7 @@ Public Class KDJ500
                     .Add(_SynchroTripleBlinkCD)
                     '_SynchroFourBlinkCD
                     _SynchroFourBlinkCD = New ExtTimer("SynchroFourBlinkCD")
-                    _SynchroFourBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroFourBlinkCD.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroFourBlinkCD.TimerEvents
                         .Clear()
                         ' 75 × 7 + 275 = 800, half of SynchroFourBlinkAB.
@@ -533,7 +533,7 @@ Public Class KDJ500
 
                     '_SynchroQuickBlink
                     _SynchroQuickBlink = New ExtTimer("SynchroQuickBlink")
-                    _SynchroQuickBlink.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroQuickBlink.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroQuickBlink.TimerEvents
                         .Clear()
                         ' 125 + 125 = 250. SynchroSlowBlink below uses the same 250 + 250
@@ -544,7 +544,7 @@ Public Class KDJ500
                     .Add(_SynchroQuickBlink)
                     '_SynchroSlowBlink
                     _SynchroSlowBlink = New ExtTimer("SynchroSlowBlink")
-                    _SynchroSlowBlink.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroSlowBlink.Mode = ExtTimer.TimerType.Repeat
                     With _SynchroSlowBlink.TimerEvents
                         .Clear()
                         .Add(New ExtTimerEvent(Composant.EventType.Max, 250))
@@ -553,28 +553,28 @@ Public Class KDJ500
                     .Add(_SynchroSlowBlink)
 
                     'Set Modes for Timer
-                    _SynchroBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroDoubleBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroDoubleBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroQuickBlink.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroSlowBlink.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroTripleBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroFourBlinkAB.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroTripleBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
-                    _SynchroFourBlinkCD.Mode = ExtTimer.TimerType.Ocilloscope
+                    _SynchroBlinkAB.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroDoubleBlinkAB.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroBlinkCD.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroDoubleBlinkCD.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroQuickBlink.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroSlowBlink.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroTripleBlinkAB.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroFourBlinkAB.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroTripleBlinkCD.Mode = ExtTimer.TimerType.Repeat
+                    _SynchroFourBlinkCD.Mode = ExtTimer.TimerType.Repeat
 
                     'Set StartOn for All time Slices from Immeditae to Synchro
-                    _SynchroBlinkAB.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroDoubleBlinkAB.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroBlinkCD.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroDoubleBlinkCD.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroQuickBlink.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroSlowBlink.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroTripleBlinkAB.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroFourBlinkAB.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroTripleBlinkCD.StartOnMode = ExtTimer.StartOnType.ST_Synchro
-                    _SynchroFourBlinkCD.StartOnMode = ExtTimer.StartOnType.ST_Synchro
+                    _SynchroBlinkAB.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroDoubleBlinkAB.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroBlinkCD.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroDoubleBlinkCD.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroQuickBlink.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroSlowBlink.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroTripleBlinkAB.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroFourBlinkAB.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroTripleBlinkCD.StartOnMode = ExtTimer.StartOnType.ControllerConnected
+                    _SynchroFourBlinkCD.StartOnMode = ExtTimer.StartOnType.ControllerConnected
                 End With
             End SyncLock
         End SyncLock
@@ -797,7 +797,7 @@ Public Class KDJ500
                         End SyncLock
                     End If
                 End SyncLock
-            Case Composant.EventType.Value
+            Case Composant.EventType.Change
                 'Si Led
                 If sender.GetType.Equals(GetType(Led)) = True Then
                     SyncLock sender.SyncRoot
@@ -1090,7 +1090,7 @@ Public Class KDJ500
     ''' state is left to OnDisconnect.
     ''' </summary>
     Private Sub OnUnPlug(sender As Object, e As EventArgs) Handles _FT.Unplug
-        SetPlugState(Me, PlugStateType.Unplugged)
+        SetPlugState(Me, PlugStateType.IsUnplug)
         SendMessage("Please Plug your " & Name & "!!!")
 
     End Sub
@@ -1188,7 +1188,7 @@ Public Class KDJ500
         NewMessage(4) = LedBits >> 16 And &HFF
         CalculateCRC(NewMessage)
 
-        _FT.SendMessage(NewMessage)
+        If _FT IsNot Nothing Then _FT.SendMessage(NewMessage)
     End Sub
 
     Private Sub GetLedsStates()
@@ -1418,7 +1418,7 @@ Public Class KDJ500
             FoundComposant = RealComposants.Item([Enum].GetName(GetType(KDJPotType), Pot))
             If FoundComposant IsNot Nothing Then
                 SyncLock FoundComposant.SyncRoot
-                    FoundComposant.SetValue(value, Composant.SendStateType.Standard, Composant.SendStateType.NeverSent)
+                    FoundComposant.SetValue(value, Composant.SendStateType.All, Composant.SendStateType.None)
                 End SyncLock
             End If
         End SyncLock
@@ -1433,7 +1433,7 @@ Public Class KDJ500
             FoundComposant = RealComposants.Item([Enum].GetName(GetType(KDJPotType), Pot))
             If FoundComposant IsNot Nothing Then
                 SyncLock FoundComposant.SyncRoot
-                    FoundComposant.SetValue(value, Composant.SendStateType.NeverSent, Composant.SendStateType.NeverSent)
+                    FoundComposant.SetValue(value, Composant.SendStateType.None, Composant.SendStateType.None)
                 End SyncLock
             End If
         End SyncLock

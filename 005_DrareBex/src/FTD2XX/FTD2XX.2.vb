@@ -17,7 +17,7 @@ Namespace FTD2XX
 
         ''Communication variables
 
-        Private _MessageToSend As New Queue(Of String)
+        Private _MessageToSend As New Queue(Of Byte())
         Private _WriteTimeOut As Integer = 15
         Private _ReadTimeOut As Integer = 15
         ''' <summary>
@@ -319,7 +319,7 @@ Namespace FTD2XX
           EntryPoint:="FT_Read")> _
         Private Shared Function FT_Read_String( _
                  ByVal lngHandle As IntPtr, _
-            <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpvBuffer As String, _
+            <Out()> ByVal lpvBuffer As Byte(), _
                  ByVal lngBufferSize As Integer, _
                  ByRef lngBytesReturned As Integer _
                 ) As Integer
@@ -332,7 +332,7 @@ Namespace FTD2XX
           EntryPoint:="FT_Write")> _
         Private Shared Function FT_Write_String( _
                  ByVal lngHandle As IntPtr, _
-            <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpvBuffer As String, _
+            <[In]()> ByVal lpvBuffer As Byte(), _
                  ByVal lngBufferSize As Integer, _
                  ByRef lngBytesWritten As Integer _
                 ) As Integer
@@ -453,6 +453,49 @@ Namespace FTD2XX
 
 
         '''/// 
+        '''/// Open the FTDI device by its serial number, set the line up and start the worker
+        '''/// 
+        Public Sub Connect()
+            Dim retval As StatusCode
+            Dim serialNumber As String = _SerialNumber
+            Dim serialBuffer As String = Space(16)
+            Dim descriptionBuffer As String = Space(64)
+
+            retval = FT_OpenBySerialNumber(serialNumber, OpenCode.OPEN_BY_SERIAL_NUMBER, _Handle)
+            If Not retval = StatusCode.OK Then
+                Throw New FTD2XXException("Failed to open " & _SerialNumber & " (Status=" & retval.ToString("g") & ").")
+            End If
+            Try
+                retval = FT_GetDeviceInfo(_Handle, 0, 0, serialBuffer, descriptionBuffer, 0)
+                If Not retval = StatusCode.OK Then
+                    Throw New FTD2XXException("Failed to get device info (Status=" & retval.ToString("g") & ").")
+                End If
+                _Description = Strings.Left(descriptionBuffer, InStr(descriptionBuffer & vbNullChar, vbNullChar) - 1)
+                ResetDevice()
+                PurgeDevice()
+                SetBaudRate()
+                SetParameters()
+                SetFlowControl()
+                SetDTR()
+                SetRTS()
+                SetTimeOuts()
+            Catch
+                FT_Close(_Handle)
+                _Handle = IntPtr.Zero
+                Throw
+            End Try
+
+            _MessageToSend.Clear()
+            _MessageThread = New MessageThread(_Handle, AddressOf OnMessage, AddressOf OnErrorMessage, _MessageToSend, AddressOf OnUnplug)
+            _thread = New Threading.Thread(AddressOf _MessageThread.ThreadProc)
+            _thread.IsBackground = True
+            _IsConnected = True
+            _thread.Start()
+
+            RaiseEvent Connected(Me, New EventArgs)
+        End Sub
+
+        '''/// 
         '''/// Close the FTDI device
         '''/// 
         Public Sub Disconnect()
@@ -543,9 +586,6 @@ Namespace FTD2XX
             ' rejected while disconnected.
             If _IsConnected = False Then Return False
 
-            Dim StrMsg As String = ""
-            Dim d As Integer
-
             If message Is Nothing Then
                 Throw New ArgumentNullException("message")
             End If
@@ -559,15 +599,11 @@ Namespace FTD2XX
                 Throw New FTD2XXException("Message size isn't " + (4 * 2).ToString + " bytes!")
             End If
 
-            ' One character per byte, so the string length equals the byte count handed to the
-            ' driver.
-            For d = 0 To message.Length - 1
-                StrMsg = StrMsg + Chr(message(d))
-            Next
-
             ' Only queued here; the write happens on the worker thread, so True means accepted,
             ' not sent.
-            _MessageToSend.Enqueue(StrMsg)
+            SyncLock _MessageToSend
+                _MessageToSend.Enqueue(message)
+            End SyncLock
 
             Return True
         End Function
@@ -654,16 +690,10 @@ Namespace FTD2XX
         ''' byte was written, whatever the status; throws otherwise.
         ''' </summary>
         Friend Function SendFTMessage(ByVal Msg As Byte()) As Boolean
-            Dim d As Integer
             Dim bytesWritten As Integer = 0
             Dim retval As StatusCode = StatusCode.OK
-            Dim StrMsg As String = ""
 
-            For d = 0 To Msg.Length - 1
-                StrMsg = StrMsg + Chr(Msg(d))
-            Next
-
-            retval = FT_Write_String(_Handle, StrMsg, StrMsg.Length, bytesWritten)
+            retval = FT_Write_String(_Handle, Msg, Msg.Length, bytesWritten)
 
             If retval = StatusCode.OK Then
                 If bytesWritten = Msg.Length Then
@@ -672,7 +702,7 @@ Namespace FTD2XX
                     Throw New FTD2XXException("SendFTMessage, FT_Write_String Error (Status: " & retval.ToString("g") & ", bytesWritten<>Msg.length)!")
                 End If
             Else
-                If bytesWritten = StrMsg.Length Then
+                If bytesWritten = Msg.Length Then
                     Return True
                 Else
                     Throw New FTD2XXException("SendFTMessage, FT_Write_String Error (Status: " & retval.ToString("g") & ")")
@@ -687,12 +717,9 @@ Namespace FTD2XX
         ''' </summary>
         Friend Function GetFTMessage() As Byte()
             Dim bytesReturned As Integer
-            Dim StrMsg As String
             Dim retval As StatusCode = StatusCode.OK
             Dim ByteMsg As Byte()
             Dim ShortByteReceived As UInt16
-            ' Space(8) gives the 8-character buffer FT_Read_String fills.
-            StrMsg = Space(4 * 2)
             ReDim ByteMsg(0 To 4 * 2 - 1)
             bytesReturned = 0
 
@@ -701,14 +728,10 @@ Namespace FTD2XX
             retval = FT_GetQueueStatus(_Handle, ShortByteReceived)
             If retval = StatusCode.OK Then
                 If Not ShortByteReceived = 0 Then
-                    retval = FT_Read_String(_Handle, StrMsg, 4 * 2, bytesReturned)
+                    retval = FT_Read_String(_Handle, ByteMsg, 4 * 2, bytesReturned)
 
                     If retval = StatusCode.OK Then
                         If bytesReturned = 4 * 2 Then
-                            Dim i As Integer
-                            For i = 0 To StrMsg.Length - 1
-                                ByteMsg(i) = Asc(StrMsg.Substring(i, 1))
-                            Next
                             Return ByteMsg
                         Else
                             Throw New FTD2XXException("GetFTMessage, FT_Read_String Error (Status: " & retval.ToString("g") & ", byteReceived<>bytetoRead!)")
@@ -761,10 +784,10 @@ Namespace FTD2XX
             ''' <summary>
             ''' Holds the queue instance passed in; items are only dequeued here.
             ''' </summary>
-            Private _MessageToSend As Queue(Of String)
+            Private _MessageToSend As Queue(Of Byte())
             Private _UnPlugCallBack As UnPlugCallBack
             Private _Stop As Boolean = False
-            Public Sub New(ByVal Handle As IntPtr, ByVal MessageCallDelegate As MessageCallback, ByVal ErrorMessageDelegate As ErrorMessageCallback, ByRef MessageToSend As Queue(Of String), ByRef UnPlug As UnPlugCallBack)
+            Public Sub New(ByVal Handle As IntPtr, ByVal MessageCallDelegate As MessageCallback, ByVal ErrorMessageDelegate As ErrorMessageCallback, ByRef MessageToSend As Queue(Of Byte()), ByRef UnPlug As UnPlugCallBack)
                 _Handle = Handle
                 _MessageCallBack = MessageCallDelegate
                 _ErrorMessageCallBack = ErrorMessageDelegate
@@ -782,10 +805,8 @@ Namespace FTD2XX
             ''' errors lead to the unplug path.
             ''' </summary>
             Public Sub ThreadProc()
-                Dim d As Integer
                 Dim retval As StatusCode = StatusCode.OK
                 Dim bytesReturned As Integer
-                Dim StrMsg As String
                 Dim ByteMsg As Byte()
                 Dim SleepingTime As Boolean
                 ' One counter covers queue-status, read and write failures alike. Any complete
@@ -794,7 +815,6 @@ Namespace FTD2XX
                 Dim ErrorIOCount As UInt32
                 Dim ShortByteReceived As UInt16
 
-                StrMsg = Space(4 * 2)
                 ' The same array is refilled and passed to every message callback, so a handler
                 ' that keeps a message beyond the call must copy it.
                 ReDim ByteMsg(0 To 4 * 2 - 1)
@@ -814,7 +834,7 @@ Namespace FTD2XX
                         ' queue be drained on this pass.
                         If retval = StatusCode.OK Then
                             If Not ShortByteReceived = 0 Then
-                                retval = FT_Read_String(_Handle, StrMsg, 4 * 2, bytesReturned)
+                                retval = FT_Read_String(_Handle, ByteMsg, 4 * 2, bytesReturned)
                                 If retval = StatusCode.OK Then
                                     If ErrorIOCount > 0 Then
                                         ErrorIOCount = 0
@@ -822,9 +842,6 @@ Namespace FTD2XX
                                     End If
                                     '''Read full Buffer from FTDI Drivers
                                     If bytesReturned = 4 * 2 Then
-                                        For d = 0 To StrMsg.Length - 1
-                                            ByteMsg(d) = Asc(StrMsg.Substring(d, 1))
-                                        Next
                                         ' An exception from the message handler ends the worker
                                         ' after one Error report. The unplug callback is not
                                         ' called and the handle stays open.
@@ -891,14 +908,16 @@ Namespace FTD2XX
                         If _MessageToSend.Count > 0 Then
                             While _MessageToSend.Count > 0
                                 If _Stop Then Exit While
-                                Dim bufls As String
+                                Dim bufls As Byte()
                                 ' RetryCount starts at 1 and the loop runs while it is below 3, so
                                 ' each message gets at most 2 write attempts.
                                 Dim RetryCount As Integer = 1
                                 Dim MaxRetryCount As Integer = 3
                                 ' The message leaves the queue before it is written, so a message
                                 ' that fails both attempts is dropped, not requeued.
-                                bufls = _MessageToSend.Dequeue
+                                SyncLock _MessageToSend
+                                    bufls = _MessageToSend.Dequeue
+                                End SyncLock
 
                                 'Write RetryCount!
                                 While RetryCount < MaxRetryCount

@@ -62,36 +62,36 @@ Namespace Presets
 
                 ' Incoming notes on this key drive the LED. A press toggles it and a release turns
                 ' it off.
-                .NotesIn.Add(New NoteEvent(Composant.EventType.PadDown, _
-                                                 NoteEvent.NoteFuncType.ChannelLEDOnOffToggle, _
-                                                 Midi.Channel.ch01, key, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
+                .NotesIn.Add(New NoteEvent(Composant.EventType.Max, _
+                                                 NoteEvent.NoteFuncType.NoteOn, _
+                                                 Midi.Channel.Chan1, key, _
+                                                 NoteEvent.CompareSourceType.MidiNoteVelocity, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.MidiNoteVelocity, _
                                                  &H0))
-                .NotesIn.Add(New NoteEvent(Composant.EventType.PadUp, _
-                                                 NoteEvent.NoteFuncType.ChannelLEDOff, _
-                                                 Midi.Channel.ch01, key, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
+                .NotesIn.Add(New NoteEvent(Composant.EventType.Min, _
+                                                 NoteEvent.NoteFuncType.NoteOn, _
+                                                 Midi.Channel.Chan1, key, _
+                                                 NoteEvent.CompareSourceType.MidiNoteVelocity, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.MidiNoteVelocity, _
                                                  &H0))
 
                 ' The outgoing events send the pad value on note 0. Their note number does not
                 ' follow the key.
-                .NotesOut.Add(New NoteEvent(Composant.EventType.PadDown, _
-                                                 NoteEvent.NoteFuncType.SendPadValue, _
-                                                 Midi.Channel.ch01, &H0, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.ConstantValue, _
+                .NotesOut.Add(New NoteEvent(Composant.EventType.Max, _
+                                                 NoteEvent.NoteFuncType.NoteOn, _
+                                                 Midi.Channel.Chan1, &H0, _
+                                                 NoteEvent.CompareSourceType.ComposantValue, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.Value, _
                                                  &H0))
-                .NotesOut.Add(New NoteEvent(Composant.EventType.PadUp, _
-                                                 NoteEvent.NoteFuncType.SendPadValue, _
-                                                 Midi.Channel.ch01, &H0, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.ConstantValue, _
+                .NotesOut.Add(New NoteEvent(Composant.EventType.Min, _
+                                                 NoteEvent.NoteFuncType.NoteOn, _
+                                                 Midi.Channel.Chan1, &H0, _
+                                                 NoteEvent.CompareSourceType.ComposantValue, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.Value, _
                                                  &H0))
                 ' Uses the same deck + 4 channel as the button, so incoming notes for this LED
                 ' come only from its own deck.
@@ -117,19 +117,19 @@ Namespace Presets
                     ' Press and release use different compare sources, PadValue with Decrement on
                     ' the way down and PadOriginal on the way up. Keep the two in step when
                     ' changing one.
-                    .NotesOut.Add(New NoteEvent(Composant.EventType.PadDown, _
-                                                     NoteEvent.NoteFuncType.ChannelLEDOnOffToggle, _
-                                                     Midi.Channel.ch01, key, _
-                                                     NoteEvent.CompareSourceType.Decrement, _
-                                                     NoteEvent.OperationType.Equal, _
-                                                     NoteEvent.CompareSourceType.ConstantValue, _
+                    .NotesOut.Add(New NoteEvent(Composant.EventType.Max, _
+                                                     NoteEvent.NoteFuncType.NoteOn, _
+                                                     Midi.Channel.Chan1, key, _
+                                                     NoteEvent.CompareSourceType.ComposantDeltaValue, _
+                                                     NoteEvent.OperationType.AEqualB, _
+                                                     NoteEvent.CompareSourceType.Value, _
                                                      &H40))
-                    .NotesOut.Add(New NoteEvent(Composant.EventType.PadUp, _
-                                                     NoteEvent.NoteFuncType.ChannelLEDOff, _
-                                                     Midi.Channel.ch01, key, _
-                                                     NoteEvent.CompareSourceType.PadOriginal, _
-                                                     NoteEvent.OperationType.Equal, _
-                                                     NoteEvent.CompareSourceType.ConstantValue, _
+                    .NotesOut.Add(New NoteEvent(Composant.EventType.Min, _
+                                                     NoteEvent.NoteFuncType.NoteOn, _
+                                                     Midi.Channel.Chan1, key, _
+                                                     NoteEvent.CompareSourceType.ComposantValue, _
+                                                     NoteEvent.OperationType.AEqualB, _
+                                                     NoteEvent.CompareSourceType.Value, _
                                                      &H0))
 
                     ' The LED is picked by the button's own name, but the channel comes from the
@@ -299,12 +299,12 @@ Namespace Presets
                 ' Same clearing rule as for buttons, so only this mapping is left on the encoder.
                 comp.NotesOut.Clear()
                 With CType(comp, Encoder)
-                    .NotesOut.Add(New NoteEvent(Composant.EventType.PadEncoderWheel, _
-                                                 NoteEvent.NoteFuncType.CHAsPadValue, _
-                                                 Midi.Channel.ch01, key, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.ConstantValue, _
+                    .NotesOut.Add(New NoteEvent(Composant.EventType.Change, _
+                                                 NoteEvent.NoteFuncType.ControlChange, _
+                                                 Midi.Channel.Chan1, key, _
+                                                 NoteEvent.CompareSourceType.ComposantValue, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.Value, _
                                                  &H0))
                     ' The encoder is treated as bounded rather than endless.
                     .IsEndless = False
@@ -319,12 +319,12 @@ Namespace Presets
             ElseIf comp.GetType.Equals(GetType(Potentiometer)) Then
                 comp.NotesOut.Clear()
                 With CType(comp, Potentiometer)
-                    .NotesOut.Add(New NoteEvent(Composant.EventType.PadEncoderWheel, _
-                                                 NoteEvent.NoteFuncType.CHAsPadValue, _
-                                                 Midi.Channel.ch01, key, _
-                                                 NoteEvent.CompareSourceType.PadValue, _
-                                                 NoteEvent.OperationType.Equal, _
-                                                 NoteEvent.CompareSourceType.ConstantValue, _
+                    .NotesOut.Add(New NoteEvent(Composant.EventType.Change, _
+                                                 NoteEvent.NoteFuncType.ControlChange, _
+                                                 Midi.Channel.Chan1, key, _
+                                                 NoteEvent.CompareSourceType.ComposantValue, _
+                                                 NoteEvent.OperationType.AEqualB, _
+                                                 NoteEvent.CompareSourceType.Value, _
                                                  &H0))
                     ' With soft takeover on, the knob does not act until its physical position
                     ' reaches the stored value, so a deck switch does not make the value jump.

@@ -206,10 +206,10 @@ Namespace Presets
                 ' build on later ones. The first argument must match the ComposantCollection name
                 ' added above, for example "Deck_A". The button tied to a deck's collection sits
                 ' in the shift-pressed layer of the other deck of the pair.
-                _Grp_Deck(DecksPair.AC).LinkedComposants.Add("Deck_A", NameAndComposant.SelectType.firstenabled, _Btn_Switch_Deck(Decks.A))
-                _Grp_Deck(DecksPair.AC).LinkedComposants.Add("Deck_C", NameAndComposant.SelectType.firstenabled, _Btn_Switch_Deck(Decks.C))
-                _Grp_Deck(DecksPair.BD).LinkedComposants.Add("Deck_B", NameAndComposant.SelectType.firstenabled, _Btn_Switch_Deck(Decks.B))
-                _Grp_Deck(DecksPair.BD).LinkedComposants.Add("Deck_D", NameAndComposant.SelectType.firstenabled, _Btn_Switch_Deck(Decks.D))
+                _Grp_Deck(DecksPair.AC).LinkedComposants.Add("Deck_A", NameAndComposant.SelectType.OnMax, _Btn_Switch_Deck(Decks.A))
+                _Grp_Deck(DecksPair.AC).LinkedComposants.Add("Deck_C", NameAndComposant.SelectType.OnMax, _Btn_Switch_Deck(Decks.C))
+                _Grp_Deck(DecksPair.BD).LinkedComposants.Add("Deck_B", NameAndComposant.SelectType.OnMax, _Btn_Switch_Deck(Decks.B))
+                _Grp_Deck(DecksPair.BD).LinkedComposants.Add("Deck_D", NameAndComposant.SelectType.OnMax, _Btn_Switch_Deck(Decks.D))
 
             End SyncLock
         End Sub
@@ -304,7 +304,7 @@ Namespace Presets
                     Case DecksPair.BD
                         _Btn_Shift(Deck).LinkedComposant.CompPath = _RealComposants(KDJ500.KDJBtnType.button_shift_B.ToString("g")).Path
                 End Select
-                _Btn_Shift(Deck).SendStateOnEnabled = Composant.SendStateType.on_and_off
+                _Btn_Shift(Deck).SendStateOnEnabled = Composant.SendStateType.Min Or Composant.SendStateType.Max
 
                 ' Decks C and D start with shift set as pressed. The empty Case leaves A and B in
                 ' the state the button was created with.
@@ -321,27 +321,27 @@ Namespace Presets
                         ' The shift button's out events are replaced by these two on number 13.
                         ' The note-on carries the test "different from 0" and the note-off "lower
                         ' or equal to 0", so for any value from 0 to 127 exactly one test holds.
-                        ' Both are built on Channel.ch0 and moved to the deck channel by
+                        ' Both are built on Channel.Chan1 and moved to the deck channel by
                         ' SetCompChannel below.
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteon,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Max,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(13),
-                                            NoteEvent.CompareSourceType.notenumber,
-                                            NoteEvent.OperationType.operatordifferent,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.ComposantValue,
+                                            NoteEvent.OperationType.AIsDifferentFromB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             0
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteoff,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Min,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(13),
-                                            NoteEvent.CompareSourceType.notenumber,
-                                            NoteEvent.OperationType.operatorlowerorequal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.ComposantValue,
+                                            NoteEvent.OperationType.ALessOrEqualThanB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             0
                                             ))
                     End With
@@ -372,24 +372,24 @@ Namespace Presets
                             .Clear()
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc_dec,
-                                                NoteEvent.NoteFuncType.notenumber,
-                                                Channel.ch0,
+                                                Composant.EventType.Down,
+                                                NoteEvent.NoteFuncType.NoteOn,
+                                                Channel.Chan1,
                                                 CByte(116),
-                                                NoteEvent.CompareSourceType.value,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 0
                                                 ))
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc_inc,
-                                                NoteEvent.NoteFuncType.notenumber,
-                                                Channel.ch0,
+                                                Composant.EventType.Up,
+                                                NoteEvent.NoteFuncType.NoteOn,
+                                                Channel.Chan1,
                                                 CByte(117),
-                                                NoteEvent.CompareSourceType.value,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 0
                                                 ))
                         End With
@@ -418,8 +418,8 @@ Namespace Presets
                     End Select
                     'le bouton d'état n'envoie pas son état à l'activation
                     'ni à la désactivation.
-                    _Btn_Lever(Deck).SendStateOnEnabled = Composant.SendStateType.none
-                    _Btn_Lever(Deck).SendStateOnDisabled = Composant.SendStateType.none
+                    _Btn_Lever(Deck).SendStateOnEnabled = Composant.SendStateType.None
+                    _Btn_Lever(Deck).SendStateOnDisabled = Composant.SendStateType.None
                     SetCompChannel(_Btn_Lever(Deck), Deck)
 
                     'Groupe lorsque la touche lever est relachée
@@ -434,7 +434,7 @@ Namespace Presets
                                 _Enc_PitchBend(Deck).LinkedComposant.CompPath = _RealComposants(KDJ500.KDJEncType.encoder_jog_B.ToString("g")).Path
                         End Select
                         ' The pitch bend encoder sends nothing on reverse.
-                        _Enc_PitchBend(Deck).SendStateOnReverse = Composant.SendStateOnReverseType.no_send
+                        _Enc_PitchBend(Deck).SendStateOnReverse = Composant.SendStateOnReverseType.None
                         SetCompChannel(_Enc_PitchBend(Deck), Deck)
                     End With
 
@@ -458,55 +458,55 @@ Namespace Presets
                             .Clear()
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc,
-                                                NoteEvent.NoteFuncType.notenumber,
-                                                Channel.ch0,
+                                                Composant.EventType.Change,
+                                                NoteEvent.NoteFuncType.NoteOn,
+                                                Channel.Chan1,
                                                 CByte(50),
-                                                NoteEvent.CompareSourceType.value,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 0
                                                 ))
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc_abs,
-                                                NoteEvent.NoteFuncType.value,
-                                                Channel.ch0,
+                                                Composant.EventType.Change,
+                                                NoteEvent.NoteFuncType.ControlChange,
+                                                Channel.Chan1,
                                                 CByte(50),
-                                                NoteEvent.CompareSourceType.value,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 0
                                                 ))
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc_inc,
-                                                NoteEvent.NoteFuncType.increment,
-                                                Channel.ch0,
+                                                Composant.EventType.Up,
+                                                NoteEvent.NoteFuncType.ControlChange,
+                                                Channel.Chan1,
                                                 CByte(40),
-                                                NoteEvent.CompareSourceType.ccsupstate,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 1
                                                 ))
 
                             .Add(New NoteEvent(
-                                                Composant.EventType.cc_dec,
-                                                NoteEvent.NoteFuncType.increment,
-                                                Channel.ch0,
+                                                Composant.EventType.Down,
+                                                NoteEvent.NoteFuncType.ControlChange,
+                                                Channel.Chan1,
                                                 CByte(40),
-                                                NoteEvent.CompareSourceType.value,
-                                                NoteEvent.OperationType.operatoregal,
-                                                NoteEvent.CompareSourceType.midi_in_exact,
+                                                NoteEvent.CompareSourceType.Value,
+                                                NoteEvent.OperationType.AEqualB,
+                                                NoteEvent.CompareSourceType.MidiNoteVelocity,
                                                 0
                                                 ))
                         End With
 
                         ' When disabled, the scratch encoder keeps its start/stop value and sends
                         ' its last value. It sends nothing on reverse.
-                        _Enc_Scratch(Deck).SendStateOnReverse = Composant.SendStateOnReverseType.no_send
-                        _Enc_Scratch(Deck).ChangeStartStopValueOnDisabled = Composant.ChangeStartStopValueType.dont_change
-                        _Enc_Scratch(Deck).SendStateOnDisabled = Composant.SendStateType.last_value
+                        _Enc_Scratch(Deck).SendStateOnReverse = Composant.SendStateOnReverseType.None
+                        _Enc_Scratch(Deck).ChangeStartStopValueOnDisabled = Composant.ChangeStartStopValueType.None
+                        _Enc_Scratch(Deck).SendStateOnDisabled = Composant.SendStateType.Change
                         SetCompChannel(_Enc_Scratch(Deck), Deck)
                     End With
 
@@ -570,7 +570,7 @@ Namespace Presets
                             _Btn_Bank_Select(Deck).LinkedComposant.CompPath = _RealComposants(KDJ500.KDJBtnType.button_bank_B.ToString("g")).Path
                     End Select
                     ' The bank button works in release mode.
-                    _Btn_Bank_Select(Deck).PressReleaseMode = Button.PressReleaseType.release
+                    _Btn_Bank_Select(Deck).PressReleaseMode = Button.PressReleaseType.Bistable_ChangeOnRelease
                     SetCompChannel(_Btn_Bank_Select(Deck), Deck)
 
                     'Groupe lorsque la touche bank est relachée
@@ -987,8 +987,8 @@ Namespace Presets
                         Case DecksPair.BD
                             _Btn_Reverse(Deck).LinkedComposant.CompPath = _RealComposants(KDJ500.KDJBtnType.button_lever_B.ToString("g")).Path
                     End Select
-                    _Btn_Reverse(Deck).SendStateOnEnabled = Composant.SendStateType.none
-                    _Btn_Reverse(Deck).SendStateOnDisabled = Composant.SendStateType.none
+                    _Btn_Reverse(Deck).SendStateOnEnabled = Composant.SendStateType.None
+                    _Btn_Reverse(Deck).SendStateOnDisabled = Composant.SendStateType.None
                     SetCompChannel(_Btn_Reverse(Deck), Deck)
 
                     'enc_transport
@@ -996,52 +996,52 @@ Namespace Presets
                     .Add(_Enc_Transport(Deck))
 
                     ' The transport out events are rebuilt like the scratch ones, with numbers 51
-                    ' and 41 (Key2 = Key3 = 41). Here the cc event takes NoteFuncType.value and
-                    ' the cc_abs event takes notenumber, the reverse of the scratch encoder.
+                    ' and 41 (Key2 = Key3 = 41). Here the cc event takes NoteFuncType.ControlChange and
+                    ' the cc_abs event takes NoteOn, the reverse of the scratch encoder.
                     With _Enc_Transport(Deck).NotesOut
                         .Clear()
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.cc,
-                                            NoteEvent.NoteFuncType.value,
-                                            Channel.ch0,
+                                            Composant.EventType.Change,
+                                            NoteEvent.NoteFuncType.ControlChange,
+                                            Channel.Chan1,
                                             CByte(51),
-                                            NoteEvent.CompareSourceType.value,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             0
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.cc_abs,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Change,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(51),
-                                            NoteEvent.CompareSourceType.value,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             0
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.cc_inc,
-                                            NoteEvent.NoteFuncType.increment,
-                                            Channel.ch0,
+                                            Composant.EventType.Up,
+                                            NoteEvent.NoteFuncType.ControlChange,
+                                            Channel.Chan1,
                                             CByte(41),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             1
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.cc_dec,
-                                            NoteEvent.NoteFuncType.increment,
-                                            Channel.ch0,
+                                            Composant.EventType.Down,
+                                            NoteEvent.NoteFuncType.ControlChange,
+                                            Channel.Chan1,
                                             CByte(41),
-                                            NoteEvent.CompareSourceType.value,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             0
                                             ))
                     End With
@@ -1153,24 +1153,24 @@ Namespace Presets
                     With _Led_Loop_length_1(Deck).NotesIn
                         .Clear()
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteon,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Max,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatorhigher,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AGreaterThanB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             1
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteoff,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Min,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             1
                                             ))
                     End With
@@ -1196,24 +1196,24 @@ Namespace Presets
                     With _Led_Loop_length_2(Deck).NotesIn
                         .Clear()
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteon,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Max,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatorhigher,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AGreaterThanB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             2
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteoff,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Min,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             2
                                             ))
                     End With
@@ -1239,24 +1239,24 @@ Namespace Presets
                     With _Led_Loop_length_3(Deck).NotesIn
                         .Clear()
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteon,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Max,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatorhigher,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AGreaterThanB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             3
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteoff,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Min,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             3
                                             ))
                     End With
@@ -1282,24 +1282,24 @@ Namespace Presets
                     With _Led_Loop_length_4(Deck).NotesIn
                         .Clear()
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteon,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Max,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatorhigher,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AGreaterThanB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             4
                                             ))
 
                         .Add(New NoteEvent(
-                                            Composant.EventType.noteoff,
-                                            NoteEvent.NoteFuncType.notenumber,
-                                            Channel.ch0,
+                                            Composant.EventType.Min,
+                                            NoteEvent.NoteFuncType.NoteOn,
+                                            Channel.Chan1,
                                             CByte(9),
-                                            NoteEvent.CompareSourceType.ccsupstate,
-                                            NoteEvent.OperationType.operatoregal,
-                                            NoteEvent.CompareSourceType.midi_in_exact,
+                                            NoteEvent.CompareSourceType.Value,
+                                            NoteEvent.OperationType.AEqualB,
+                                            NoteEvent.CompareSourceType.MidiNoteVelocity,
                                             4
                                             ))
                     End With
@@ -1505,7 +1505,7 @@ Namespace Presets
         ''' underlying value. Deck C (2) therefore lands on the Channel whose value is 2, and
         ''' renumbering Decks moves a deck to another channel. Only events present at the time of
         ''' the call are touched. Any list that is cleared and refilled must be filled before this
-        ''' call, or its new events stay on Channel.ch0, where they were built.
+        ''' call, or its new events stay on Channel.Chan1, where they were built.
         ''' </summary>
         Protected Sub SetCompChannel(ByVal Comp As Composant, ByVal Deck As Decks)
             For Each tmpNoteEvent As NoteEvent In Comp.NotesIn

@@ -41,11 +41,11 @@ Namespace Presets
                 ' so no earlier mapping remains.
                 With .NotesOut
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Travel, NoteEvent.NoteFuncType.SetLED_Mult, Channel.Ch1, CByte(68), NoteEvent.CompareSourceType.Source1, NoteEvent.OperationType.Égal, NoteEvent.CompareSourceType.Travel, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Channel.Chan1, CByte(68), NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.ComposantDeltaValue, 0))
                 End With
                 With .NotesIn
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Travel, NoteEvent.NoteFuncType.SetLED_Mult, Channel.Ch1, CByte(68), NoteEvent.CompareSourceType.Source1, NoteEvent.OperationType.Égal, NoteEvent.CompareSourceType.Travel, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Channel.Chan1, CByte(68), NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.ComposantDeltaValue, 0))
                 End With
             End With
             ' Applied last, once both note lists hold the new note.

@@ -88,24 +88,24 @@ Namespace Presets
                     ' CC 122 value matches none of these events.
                     .Clear()
                     'Les évènements qui sont actif si Flavor=1 c'est à dire si Shift pressé 
-                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CC, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 1))
-                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CC, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 2))
-                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CC, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 3))
+                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Change, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 1))
+                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Change, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 2))
+                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Change, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 3))
                 End With
                 With .NotesOut
                     ' Outgoing notes use the same CC 122 as incoming ones, with MyCompValue as
                     ' source, so input and output stay on one controller number.
                     .Clear()
                     'On doit retrouver la valeur de Shift (et donc la valeur du Group) dans la valeur du Grp_Deck
-                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CC, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MyCompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Change, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 122, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.ComposantValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
                 End With
 
                 'Evènements pour Actionner les LEDS
-                .LinkedComposants.Add("Track_Deck", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
+                .LinkedComposants.Add("Track_Deck", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
                 ' These branch names are used as keys later, as in GroupFlavor("Track_Deck"). Each
                 ' clone's branches are looked up by these exact strings.
-                .LinkedComposants.Add("Sample_Deck", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
-                .LinkedComposants.Add("Live_Input", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
+                .LinkedComposants.Add("Sample_Deck", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
+                .LinkedComposants.Add("Live_Input", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
             End With
             ' The channel is set on the template after it is complete and before any clone is
             ' taken.
@@ -174,8 +174,8 @@ Namespace Presets
                 Me._Led_Play_Sample_Deck_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Play_Sample_Deck_Mode_" & Deck.ToString("g"), 124, 0, 0)
                 ' Every LED, and every control not left without NotesIn, that is created inside a
                 ' flavor branch in this method uses SendLastState when disabled.
-                Me._Led_Cue_Sample_Deck_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                Me._Led_Play_Sample_Deck_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                Me._Led_Cue_Sample_Deck_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                Me._Led_Play_Sample_Deck_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
 
                 ' These sample-mode LEDs drive the same physical stop and play LEDs as
                 ' Led_Cue_IsLoading and the Live_Input LEDs below. They differ by the flavor
@@ -224,8 +224,8 @@ Namespace Presets
                 ' are created later in the Bank_Select layer.
                 Me._Led_Play_Live_Input(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Play_Live_Input_" & Deck.ToString("g"), 52, 0, 0)
 
-                Me._Led_Cue_Live_Input(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                Me._Led_Play_Live_Input(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                Me._Led_Cue_Live_Input(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                Me._Led_Play_Live_Input(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
 
                 ' These are the same physical stop and play LEDs as the sample-mode pair above.
                 ' This pair is placed in the Live_Input branch instead of Sample_Deck.
@@ -351,10 +351,10 @@ Namespace Presets
                     Me._Btn_Sample_Deck_2_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_2_Load_" & Deck.ToString("g"), 85, 0, 0)
                     Me._Btn_Sample_Deck_3_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_3_Load_" & Deck.ToString("g"), 86, 0, 0)
                     Me._Btn_Sample_Deck_4_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_4_Load_" & Deck.ToString("g"), 87, 0, 0)
-                    Me._Btn_Sample_Deck_1_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Sample_Deck_2_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Sample_Deck_3_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Sample_Deck_4_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Btn_Sample_Deck_1_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Sample_Deck_2_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Sample_Deck_3_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Sample_Deck_4_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                     ' Physical side: decks A and C take the _A buttons, and decks B and D take the
                     ' _B buttons.
                     Select Case Deck
@@ -388,10 +388,10 @@ Namespace Presets
                     Me._Led_Sample_Deck_2_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_2_Load_" & Deck.ToString("g"), 85, 0, 0)
                     Me._Led_Sample_Deck_3_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_3_Load_" & Deck.ToString("g"), 86, 0, 0)
                     Me._Led_Sample_Deck_4_Load(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_4_Load_" & Deck.ToString("g"), 87, 0, 0)
-                    Me._Led_Sample_Deck_1_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Sample_Deck_2_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Sample_Deck_3_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Sample_Deck_4_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Led_Sample_Deck_1_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Sample_Deck_2_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Sample_Deck_3_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Sample_Deck_4_Load(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                     ' Physical side selection: A and C share the _A LEDs, and B and D share the _B
                     ' LEDs, matching the Load buttons above.
                     Select Case Deck
@@ -448,10 +448,10 @@ Namespace Presets
                     Me._Btn_Live_Input_Shift_2(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_Shift_2_" & Deck.ToString("g"), 58, 0, 0)
                     Me._Btn_Live_Input_Shift_3(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_Shift_3_" & Deck.ToString("g"), 59, 0, 0)
                     Me._Btn_Live_Input_Shift_4(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_Shift_4_" & Deck.ToString("g"), 60, 0, 0)
-                    Me._Btn_Live_Input_Shift_1(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_Shift_2(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_Shift_3(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_Shift_4(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Btn_Live_Input_Shift_1(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_Shift_2(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_Shift_3(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_Shift_4(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                     Select Case Deck
                         Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                             Me._Btn_Live_Input_Shift_1(Deck).LinkedComposant.CompPath = Me._RealComposants("button_one_A").Path
@@ -484,10 +484,10 @@ Namespace Presets
                     Me._Led_Live_Input_Shift_2(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_Shift_2_" & Deck.ToString("g"), 58, 0, 0)
                     Me._Led_Live_Input_Shift_3(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_Shift_3_" & Deck.ToString("g"), 59, 0, 0)
                     Me._Led_Live_Input_Shift_4(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_Shift_4_" & Deck.ToString("g"), 60, 0, 0)
-                    Me._Led_Live_Input_Shift_1(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_Shift_2(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_Shift_3(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_Shift_4(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Led_Live_Input_Shift_1(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_Shift_2(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_Shift_3(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_Shift_4(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                     Select Case Deck
                         Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                             Me._Led_Live_Input_Shift_1(Deck).LinkedComposant.CompPath = Me._RealComposants("led_one_A").Path
@@ -615,8 +615,8 @@ Namespace Presets
                     Me._Btn_Play_Sample_Deck_Mode(Deck).NotesIn.Clear()
                     ' These two keep ChangeValueOnDisabled at Unchanged instead of the
                     ' SendLastState setting used on the other new controls.
-                    Me._Btn_Cue_Sample_Deck_Mode(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.Unchanged
-                    Me._Btn_Play_Sample_Deck_Mode(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.Unchanged
+                    Me._Btn_Cue_Sample_Deck_Mode(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.None
+                    Me._Btn_Play_Sample_Deck_Mode(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.None
                     'Il n'y a pas de ShiftInUseStatus pour les bouttons de l'emunération Sample_mode 
 
                     Select Case Deck
@@ -661,32 +661,32 @@ Namespace Presets
                         End With
 
                         'Ajout des composant pour les bouttons d'état 
-                        .LinkedComposants.Add("Play", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
+                        .LinkedComposants.Add("Play", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
                         ' Branch order is Play, Volumes, Filters, PlayModes. The blocks below look
                         ' up each branch by name, so renaming one here also means renaming its
                         ' With block.
-                        .LinkedComposants.Add("Volumes", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
-                        .LinkedComposants.Add("Filters", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
-                        .LinkedComposants.Add("PlayModes", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Nothing)
+                        .LinkedComposants.Add("Volumes", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
+                        .LinkedComposants.Add("Filters", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
+                        .LinkedComposants.Add("PlayModes", TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Nothing)
 
                         'Affectation des composants à Play_Inc et Play_Dec:
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Dec", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.SendCCValue, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Name, Me._Btn_Play_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Dec", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Previous, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnDown, Me._Btn_Play_Sample_Deck_Mode(Deck)))
                         ' The Play button is registered under four action names and the Cue button
                         ' under two. The Dec names use SendCCValue with Name selection, and the
                         ' Inc names use Toggle with Auto selection. The group's own NotesIn is
                         ' cleared, so these bindings are what tie the two Sample-mode buttons to
                         ' Grp_Deck_Mode.
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Dec2", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.SendCCValue, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Name, Me._Btn_Play_Sample_Deck_Mode(Deck)))
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Inc", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Toggle, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Me._Btn_Play_Sample_Deck_Mode(Deck)))
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Inc2", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Toggle, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Me._Btn_Play_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Dec2", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Previous, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnDown, Me._Btn_Play_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Inc", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Next, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Me._Btn_Play_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Play_Inc2", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Next, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Me._Btn_Play_Sample_Deck_Mode(Deck)))
 
                         'On affecte à Cue_Dec/Inc le composant _Btn_Cue_Sample_Deck_Mode(Deck)
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Cue_Dec", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.SendCCValue, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Name, Me._Btn_Cue_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Cue_Dec", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Previous, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnDown, Me._Btn_Cue_Sample_Deck_Mode(Deck)))
                         ' The Cue button gets only one Dec and Inc pair, while Play gets two.
-                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Cue_Inc", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Toggle, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.Auto, Me._Btn_Cue_Sample_Deck_Mode(Deck)))
+                        .LinkedActionComposants.Add(New TelveFenNET_DLL.Actionners.Composants.ActionAndComposant("Cue_Inc", TelveFenNET_DLL.Actionners.Composants.ActionAndComposant.ActionType.Next, TelveFenNET_DLL.Actionners.Composants.NameAndComposant.SelectType.OnUp, Me._Btn_Cue_Sample_Deck_Mode(Deck)))
 
                         'On initialise le Group à 1 car pas de toggle pour activer ce mode
-                        .SetValue(1, TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.UseDefault, TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.NeverSend)
+                        .SetValue(1, TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.All, TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.None)
                     End With
                     ' The channel is set once the group's lists and actions are complete, before
                     ' the group is added to the Sample_Deck branch.
@@ -717,10 +717,10 @@ Namespace Presets
                         Me._Btn_Sample_Deck_2_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_2_Play_" & Deck.ToString("g"), 119, 0, 0)
                         Me._Btn_Sample_Deck_3_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_3_Play_" & Deck.ToString("g"), 120, 0, 0)
                         Me._Btn_Sample_Deck_4_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_4_Play_" & Deck.ToString("g"), 121, 0, 0)
-                        Me._Btn_Sample_Deck_1_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_2_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_3_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_4_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Btn_Sample_Deck_1_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_2_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_3_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_4_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Btn_Sample_Deck_1_Play(Deck).LinkedComposant.CompPath = Me._RealComposants("button_one_A").Path
@@ -754,10 +754,10 @@ Namespace Presets
                         Me._Led_Sample_Deck_2_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_2_Play_" & Deck.ToString("g"), 119, 0, 0)
                         Me._Led_Sample_Deck_3_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_3_Play_" & Deck.ToString("g"), 120, 0, 0)
                         Me._Led_Sample_Deck_4_Play(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_4_Play_" & Deck.ToString("g"), 121, 0, 0)
-                        Me._Led_Sample_Deck_1_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_2_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_3_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_4_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Led_Sample_Deck_1_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_2_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_3_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_4_Play(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Led_Sample_Deck_1_Play(Deck).LinkedComposant.CompPath = Me._RealComposants("led_one_A").Path
@@ -789,10 +789,10 @@ Namespace Presets
                         Me._Pot_Sample_Deck_2_Volume(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_2_Volume_" & Deck.ToString("g"), 6, 0, 0)
                         Me._Pot_Sample_Deck_3_Volume(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_3_Volume_" & Deck.ToString("g"), 7, 0, 0)
                         Me._Pot_Sample_Deck_4_Volume(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_4_Volume_" & Deck.ToString("g"), 8, 0, 0)
-                        Me._Pot_Sample_Deck_1_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_2_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_3_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_4_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Pot_Sample_Deck_1_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_2_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_3_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_4_Volume(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         ' They are linked to physical knobs one to four, the same knobs the Filter
                         ' knobs use in the Filters branch.
                         Select Case Deck
@@ -824,10 +824,10 @@ Namespace Presets
                         Me._Btn_Sample_Deck_2_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_2_Mute_" & Deck.ToString("g"), 107, 0, 0)
                         Me._Btn_Sample_Deck_3_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_3_Mute_" & Deck.ToString("g"), 108, 0, 0)
                         Me._Btn_Sample_Deck_4_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_4_Mute_" & Deck.ToString("g"), 109, 0, 0)
-                        Me._Btn_Sample_Deck_1_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_2_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_3_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_4_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Btn_Sample_Deck_1_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_2_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_3_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_4_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Btn_Sample_Deck_1_Mute(Deck).LinkedComposant.CompPath = Me._RealComposants("button_one_A").Path
@@ -857,10 +857,10 @@ Namespace Presets
                         Me._Led_Sample_Deck_2_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_2_Mute_" & Deck.ToString("g"), 107, 0, 0)
                         Me._Led_Sample_Deck_3_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_3_Mute_" & Deck.ToString("g"), 108, 0, 0)
                         Me._Led_Sample_Deck_4_Mute(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_4_Mute_" & Deck.ToString("g"), 109, 0, 0)
-                        Me._Led_Sample_Deck_1_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_2_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_3_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_4_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Led_Sample_Deck_1_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_2_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_3_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_4_Mute(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Led_Sample_Deck_1_Mute(Deck).LinkedComposant.CompPath = Me._RealComposants("led_one_A").Path
@@ -909,10 +909,10 @@ Namespace Presets
                         Me._Pot_Sample_Deck_2_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_2_Filter_" & Deck.ToString("g"), 21, 0, 0)
                         Me._Pot_Sample_Deck_3_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_3_Filter_" & Deck.ToString("g"), 22, 0, 0)
                         Me._Pot_Sample_Deck_4_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Potentiometer), "Pot_Sample_Deck_4_Filter_" & Deck.ToString("g"), 23, 0, 0)
-                        Me._Pot_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Pot_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Pot_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Pot_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Pot_Sample_Deck_1_Filter(Deck).LinkedComposant.CompPath = Me._RealComposants("pot_one_A").Path
@@ -942,10 +942,10 @@ Namespace Presets
                         Me._Btn_Sample_Deck_2_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_2_Filter_" & Deck.ToString("g"), 89, 0, 0)
                         Me._Btn_Sample_Deck_3_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_3_Filter_" & Deck.ToString("g"), 90, 0, 0)
                         Me._Btn_Sample_Deck_4_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_4_Filter_" & Deck.ToString("g"), 91, 0, 0)
-                        Me._Btn_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Btn_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Btn_Sample_Deck_1_Filter(Deck).LinkedComposant.CompPath = Me._RealComposants("button_one_A").Path
@@ -974,10 +974,10 @@ Namespace Presets
                         Me._Led_Sample_Deck_2_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_2_Filter_" & Deck.ToString("g"), 89, 0, 0)
                         Me._Led_Sample_Deck_3_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_3_Filter_" & Deck.ToString("g"), 90, 0, 0)
                         Me._Led_Sample_Deck_4_Filter(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_4_Filter_" & Deck.ToString("g"), 91, 0, 0)
-                        Me._Led_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Led_Sample_Deck_1_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_2_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_3_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_4_Filter(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                                 Me._Led_Sample_Deck_1_Filter(Deck).LinkedComposant.CompPath = Me._RealComposants("led_one_A").Path
@@ -1030,16 +1030,16 @@ Namespace Presets
                         Me._Btn_Sample_Deck_2_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_2_Play_Mode_" & Deck.ToString("g"), 97, 0, 0)
                         Me._Btn_Sample_Deck_3_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_3_Play_Mode_" & Deck.ToString("g"), 98, 0, 0)
                         Me._Btn_Sample_Deck_4_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Sample_Deck_4_Play_Mode_" & Deck.ToString("g"), 99, 0, 0)
-                        Me._Btn_Sample_Deck_1_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_2_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_3_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Btn_Sample_Deck_4_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Btn_Sample_Deck_1_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_2_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_3_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Btn_Sample_Deck_4_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         ' Only the Play_Mode buttons are set to PressReleaseMode OnPressed in this
                         ' method.
-                        Me._Btn_Sample_Deck_1_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.OnPressed
-                        Me._Btn_Sample_Deck_2_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.OnPressed
-                        Me._Btn_Sample_Deck_3_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.OnPressed
-                        Me._Btn_Sample_Deck_4_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.OnPressed
+                        Me._Btn_Sample_Deck_1_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.Bistable_ChangeOnPress
+                        Me._Btn_Sample_Deck_2_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.Bistable_ChangeOnPress
+                        Me._Btn_Sample_Deck_3_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.Bistable_ChangeOnPress
+                        Me._Btn_Sample_Deck_4_Play_Mode(Deck).PressReleaseMode = TelveFenNET_DLL.Actionners.Composants.Button.PressReleaseType.Bistable_ChangeOnPress
 
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
@@ -1070,10 +1070,10 @@ Namespace Presets
                         Me._Led_Sample_Deck_2_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_2_Play_Mode_" & Deck.ToString("g"), 97, 0, 0)
                         Me._Led_Sample_Deck_3_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_3_Play_Mode_" & Deck.ToString("g"), 98, 0, 0)
                         Me._Led_Sample_Deck_4_Play_Mode(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Sample_Deck_4_Play_Mode_" & Deck.ToString("g"), 99, 0, 0)
-                        Me._Led_Sample_Deck_1_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_2_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_3_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                        Me._Led_Sample_Deck_4_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                        Me._Led_Sample_Deck_1_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_2_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_3_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                        Me._Led_Sample_Deck_4_Play_Mode(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
 
                         Select Case Deck
                             Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
@@ -1137,9 +1137,9 @@ Namespace Presets
                     ' same as the Sample-mode buttons.
                     Me._Btn_Play_Live_Input(Deck).NotesIn.Clear()
                     'On va devoir recharger le Live_Input manuellement par rapport au Sample qui lui est en CTLR et donc le resend LAstState
-                    Me._Btn_Cue_Live_Input(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.Unchanged
+                    Me._Btn_Cue_Live_Input(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.None
                     ' These use Unchanged rather than SendLastState, like the Sample-mode buttons.
-                    Me._Btn_Play_Live_Input(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.Unchanged
+                    Me._Btn_Play_Live_Input(Deck).ChangeValueOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.ChangeValueType.None
 
                     Select Case Deck
                         Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
@@ -1167,10 +1167,10 @@ Namespace Presets
                     Me._Btn_Live_Input_2_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_2_Level_" & Deck.ToString("g"), 54, 0, 0)
                     Me._Btn_Live_Input_3_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_3_Level_" & Deck.ToString("g"), 55, 0, 0)
                     Me._Btn_Live_Input_4_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Live_Input_4_Level_" & Deck.ToString("g"), 56, 0, 0)
-                    Me._Btn_Live_Input_1_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_2_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_3_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Btn_Live_Input_4_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Btn_Live_Input_1_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_2_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_3_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Btn_Live_Input_4_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                     Select Case Deck
                         Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
                             Me._Btn_Live_Input_1_Level(Deck).LinkedComposant.CompPath = Me._RealComposants("button_one_A").Path
@@ -1205,10 +1205,10 @@ Namespace Presets
                     Me._Led_Live_Input_2_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_2_Level_" & Deck.ToString("g"), 22, 0, 0)
                     Me._Led_Live_Input_3_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_3_Level_" & Deck.ToString("g"), 22, 0, 0)
                     Me._Led_Live_Input_4_Level(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Led), "Led_Live_Input_4_Level_" & Deck.ToString("g"), 22, 0, 0)
-                    Me._Led_Live_Input_1_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_2_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_3_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
-                    Me._Led_Live_Input_4_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.SendLastState
+                    Me._Led_Live_Input_1_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_2_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_3_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    Me._Led_Live_Input_4_Level(Deck).SendStateOnDisabled = TelveFenNET_DLL.Actionners.Composants.Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
 
                     Select Case Deck
                         Case Presets.TraktorBasePreset.Decks.A, Presets.TraktorBasePreset.Decks.C
@@ -1234,11 +1234,11 @@ Namespace Presets
                         With .NotesIn
                             .Clear()
                             'Up/Down/Pressed/Released pour Btn_Live_Input_1_Level(Deck) Incrémente la valeur du Flavor 1 
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Minus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 10))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.ALessThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 10))
                             ' Keep each pressed and released pair on the same CC and threshold.
                             ' Only the event type and the Plus1 or Minus1 operation differ between
                             ' the two lines of one LED.
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Plus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 10))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AGreaterOrEqualThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 10))
                         End With
                     End With
                     With Me._Led_Live_Input_2_Level(Deck)
@@ -1247,22 +1247,22 @@ Namespace Presets
                             ' The threshold for the second LED is 32. Thresholds must stay in
                             ' increasing order from LED 1 to LED 4 for the bar behaviour above to
                             ' hold.
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Minus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 32))
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Plus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 32))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.ALessThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 32))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AGreaterOrEqualThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 32))
                         End With
                     End With
                     With Me._Led_Live_Input_3_Level(Deck)
                         With .NotesIn
                             .Clear()
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Minus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 64))
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Plus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 64))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.ALessThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 64))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AGreaterOrEqualThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 64))
                         End With
                     End With
                     With Me._Led_Live_Input_4_Level(Deck)
                         With .NotesIn
                             .Clear()
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Minus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 96))
-                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.GreaterOrEqual, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.CompValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.Plus1, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 96))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.ALessThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 96))
+                            .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 9, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MidiNoteVelocity, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AGreaterOrEqualThanB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 96))
                         End With
                     End With
 
@@ -1295,8 +1295,8 @@ Namespace Presets
                     With .NotesOut
                         .Clear()
 
-                        .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 48, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MyValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
-                        .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 48, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MyValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
+                        .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 48, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.ComposantValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
+                        .Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 48, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.ComposantValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
                     End With
                 End With
                 ' The channel is set after NotesOut is rebuilt and before the move, as elsewhere
@@ -1322,10 +1322,10 @@ Namespace Presets
                 Me._Btn_Deck_Flavor(Deck) = Me.CreateComposant(GetType(TelveFenNET_DLL.Actionners.Composants.Button), "Btn_Deck_Flavor_" & Deck.ToString("g"), 22, 0, 0)
 
                 Me._Btn_Deck_Flavor(Deck).NotesOut.Clear()
-                Me._Btn_Deck_Flavor(Deck).NotesOut.Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCReleased, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 22, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MyValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
+                Me._Btn_Deck_Flavor(Deck).NotesOut.Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Min, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 22, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.ComposantValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
                 ' Both events send CC 22 equal to 0 with MyValue as source and no operation, one
                 ' on release and one on press. This is the same shape as Btn_Pot_Select's output.
-                Me._Btn_Deck_Flavor(Deck).NotesOut.Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.CCPressed, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.Equal, TelveFenNET_DLL.Actionners.Midi.Channel.Channel_1, 22, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.MyValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.None, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
+                Me._Btn_Deck_Flavor(Deck).NotesOut.Add(New TelveFenNET_DLL.Actionners.NoteEvent(TelveFenNET_DLL.Actionners.Composants.Composant.EventType.Max, TelveFenNET_DLL.Actionners.NoteEvent.NoteFuncType.ControlChange, TelveFenNET_DLL.Actionners.Midi.Channel.Chan1, 22, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.ComposantValue, TelveFenNET_DLL.Actionners.NoteEvent.OperationType.AEqualB, TelveFenNET_DLL.Actionners.NoteEvent.CompareSourceType.Value, 0))
 
                 ' This links the button to the pot-bank button on the deck's physical side.
                 Select Case Deck

@@ -40,13 +40,13 @@ Namespace Presets
                     With .NotesOut
                         .Clear()
                         ' The only output event sends StatusOff when the output value is 0.
-                        .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 0, NoteEvent.CompareSourceType.OutputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                        .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                     End With
-                    .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
-                    .ChangeValueOnControllerConnection = Composant.ChangeValueType.BACK
-                    .SendStateOnControllerConnection = Composant.SendStateType.CURRENT
-                    .SendStateOnEnabled = Composant.SendStateType.CURRENT
-                    .ChangeValueOnEnabled = Composant.ChangeValueType.BACK
+                    .ChangeValueOnDisabled = Composant.ChangeValueType.Min
+                    .ChangeValueOnControllerConnection = Composant.ChangeValueType.Min
+                    .SendStateOnControllerConnection = Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    .SendStateOnEnabled = Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
+                    .ChangeValueOnEnabled = Composant.ChangeValueType.Min
                 End With
                 ' There is a single monitor LED, and it uses deck A's channel.
                 SetCompChannel(_Led_Get_Monitor_State, Decks.A)
@@ -67,51 +67,51 @@ Namespace Presets
             ' --- Changes to default loop buttons ---
             With _Btn_Loop_Set_In(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
+                .SendStateOnDisabled = Composant.SendStateType.None
                 ' All eight loop buttons get this same disabled-state pair.
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_Active(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_Move_Forward(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_Move_Backward(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
             'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
             With _Btn_Loop_length_1(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_length_2(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_length_3(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             With _Btn_Loop_length_4(Deck)
                 'Remove the OUT note because it is forced to IN
-                .SendStateOnDisabled = Composant.SendStateType.INPUT
-                .ChangeValueOnDisabled = Composant.ChangeValueType.DIRECT
+                .SendStateOnDisabled = Composant.SendStateType.None
+                .ChangeValueOnDisabled = Composant.ChangeValueType.Min
             End With
 
             'Change the led off which is common to all loop
@@ -121,33 +121,33 @@ Namespace Presets
                 ' when the value equals its own off value (0 or 10, 0 or 12) or the pair's shared
                 ' value (7 for note 9, 6 for note 11). For that shared value the on rule
                 ' (different) also matches; the off rule is added after it.
-                .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Different, NoteEvent.CompareSourceType.FixedValue, 0))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 7)) 'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7)) 'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
             End With
             SetCompChannel(_Led_Loop_length_1(Deck), Deck)
 
             With _Led_Loop_length_2(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Different, NoteEvent.CompareSourceType.FixedValue, 10))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 10))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 7))   'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 10))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 10))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7))   'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
             End With
             SetCompChannel(_Led_Loop_length_2(Deck), Deck)
 
             With _Led_Loop_length_3(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Different, NoteEvent.CompareSourceType.FixedValue, 0))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 6))
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
             End With
             SetCompChannel(_Led_Loop_length_3(Deck), Deck)
 
             With _Led_Loop_length_4(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Different, NoteEvent.CompareSourceType.FixedValue, 12))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 12))
-                .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 11, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 6))
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 12))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 12))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
             End With
             SetCompChannel(_Led_Loop_length_4(Deck), Deck)
 
@@ -158,30 +158,30 @@ Namespace Presets
             CType(_Btn_Loop_Active(Deck).Parent, ComposantCollection).Add(_Grp_Loop_Mode_Select(Deck))
             With _Grp_Loop_Mode_Select(Deck)
                 .IsEndless = True
-                .SendStateOnControllerConnection = Composant.SendStateType.OUTPUT
+                .SendStateOnControllerConnection = Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                 .NotesIn.Clear()
                 .NotesOut.Clear()
                 For i As Integer = 1 To 4
                     Dim _btn As Button = CType(CreateComposant(GetType(Button), "Btn_Loop_Mode_Select_" & i.ToString & "_" & Deck.ToString("g"), 2, 2, 2), Button)
                     With _btn
-                        .SendStateOnEnabled = Composant.SendStateType.OUTPUT
+                        .SendStateOnEnabled = Composant.SendStateType.ChangeAndMinAndMaxAndStartAndStop
                         .NotesIn.Clear()
                         With .NotesOut
                             .Clear()
                             ' Mode button i sends on note 31 + i, so buttons 1 to 4 use notes 32
                             ' to 35.
-                            .Add(New NoteEvent(Composant.EventType.ValueChanged, NoteEvent.NoteFuncType.NoteStatus, 0, 31 + i, NoteEvent.CompareSourceType.OutputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                            .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 31 + i, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                         End With
                     End With
                     SetCompChannel(_btn, Deck)
                     ' The key built here must match the lookup on the next line, e.g.
                     ' "Loop_Mode_2_C". OneElemementOn keeps at most one mode on in each list.
-                    .LinkedComposants.Add("Loop_Mode_" & i.ToString & "_" & Deck.ToString("g"), NameAndComposant.SelectType.OneElemementOn, Nothing)
+                    .LinkedComposants.Add("Loop_Mode_" & i.ToString & "_" & Deck.ToString("g"), NameAndComposant.SelectType.OnMax, Nothing)
                     .Item("Loop_Mode_" & i.ToString & "_" & Deck.ToString("g")).Add(_btn)
                 Next i
 
                 'Component is linked with Led_LoopActive for TrackEnd and loop warnings
-                .LinkedActionComposants.Add(_Btn_Loop_Active(Deck).Name, ActionAndComposant.ActionType.NOTE_SEND, NameAndComposant.SelectType.OneElemementOn, _Btn_Loop_Active(Deck))
+                .LinkedActionComposants.Add(_Btn_Loop_Active(Deck).Name, ActionAndComposant.ActionType.Direct, NameAndComposant.SelectType.OnMax, _Btn_Loop_Active(Deck))
             End With
             SetCompChannel(_Grp_Loop_Mode_Select(Deck), Deck)
 
@@ -193,8 +193,8 @@ Namespace Presets
                     .Clear()
                     ' Both output events fire on note 36 with input value 0, one for StatusOff and
                     ' one for StatusOn. 36 is the next note after the loop mode notes 32 to 35.
-                    .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.NoteStatus, 0, 36, NoteEvent.CompareSourceType.InputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
-                    .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.NoteStatus, 0, 36, NoteEvent.CompareSourceType.InputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
             End With
             SetCompChannel(_Btn_Loop_Active(Deck), Deck)
@@ -208,15 +208,15 @@ Namespace Presets
                     ' Pitch bend steps up by one when loop note 36 reads 63 and down by one when
                     ' it reads 65, capped by MaxSpeed 63. Note 36 is also used by the loop active
                     ' button, but there as a NoteStatus rather than a Loop note.
-                    .Add(New NoteEvent(Composant.EventType.AddOneToValue, NoteEvent.NoteFuncType.[Loop], 0, 36, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 63))
-                    .Add(New NoteEvent(Composant.EventType.SubOneToValue, NoteEvent.NoteFuncType.[Loop], 0, 36, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 65))
+                    .Add(New NoteEvent(Composant.EventType.Up, NoteEvent.NoteFuncType.ControlChange, 0, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 63))
+                    .Add(New NoteEvent(Composant.EventType.Down, NoteEvent.NoteFuncType.ControlChange, 0, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 65))
                     ' NotesOut was just cleared, so these loops only reach the two events added
                     ' above. Increments use SPEED2_INC and decrements SPEED1_DEC.
-                    For Each _note As NoteEvent In .FindAll(Composant.EventType.AddOneToValue)
-                        _note.SpeedUseModeSourceA = NoteEvent.SpeedUseType.SPEED2_INC
+                    For Each _note As NoteEvent In .FindAll(Composant.EventType.Up)
+                        _note.SpeedUseModeSourceA = NoteEvent.SpeedUseType.AddSpeed
                     Next
-                    For Each _note As NoteEvent In .FindAll(Composant.EventType.SubOneToValue)
-                        _note.SpeedUseModeSourceA = NoteEvent.SpeedUseType.SPEED1_DEC
+                    For Each _note As NoteEvent In .FindAll(Composant.EventType.Down)
+                        _note.SpeedUseModeSourceA = NoteEvent.SpeedUseType.SoustractSpeed
                     Next
                 End With
             End With
@@ -233,13 +233,13 @@ Namespace Presets
                 .IsEndless = True
                 .NotesIn.Clear()
                 ' Mode changes come in on status note 79.
-                .NotesIn.Add(New NoteEvent(Composant.EventType.ValueChanged, NoteEvent.NoteFuncType.NoteStatus, 0, 79, NoteEvent.CompareSourceType.InputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                .NotesIn.Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 79, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 .NotesOut.Clear()
                 ' Chained mode allows one element on, while advanced mode allows a list of
                 ' elements on. These names must match the lookups below, where the advanced list
                 ' is filled and the chained list receives new components.
-                .LinkedComposants.Add("Effect_Mode_Chained_" & Deck.ToString("g"), NameAndComposant.SelectType.OneElemementOn, Nothing)
-                .LinkedComposants.Add("Effect_Mode_Advanced_" & Deck.ToString("g"), NameAndComposant.SelectType.ListOfElementsOn, Nothing)
+                .LinkedComposants.Add("Effect_Mode_Chained_" & Deck.ToString("g"), NameAndComposant.SelectType.OnMax, Nothing)
+                .LinkedComposants.Add("Effect_Mode_Advanced_" & Deck.ToString("g"), NameAndComposant.SelectType.OnMax, Nothing)
             End With
             SetCompChannel(_Grp_Effect_Mode_Select(Deck), Deck)
 
@@ -533,12 +533,12 @@ Namespace Presets
                     .Clear()
                     ' Input on status note 2 drives the group, and its output goes to loop note
                     ' 240.
-                    .Add(New NoteEvent(Composant.EventType.ValueChanged, NoteEvent.NoteFuncType.NoteStatus, 0, 2, NoteEvent.CompareSourceType.InputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 2, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
 
                 With .NotesOut
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.ValueChanged, NoteEvent.NoteFuncType.[Loop], 0, 240, NoteEvent.CompareSourceType.InputValue, NoteEvent.OperationType.Identical, NoteEvent.CompareSourceType.FixedValue, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, 0, 240, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
 
                 ' Four progress LEDs all link to the real led_two of the deck's side and differ
@@ -555,7 +555,7 @@ Namespace Presets
                         Case 2
                             _Led_LoopMode(Deck) = CType(CreateComposant(GetType(Led), "Led_LoopMode_" & Deck.ToString("g"), 0, 0, 0), Led)
                             _oof = _Led_LoopMode(Deck)
-                            _oof.SetMax(Composant.SendStateType.INIT)
+                            _oof.SetMax(Composant.SendStateType.None)
                         Case 3
                             _Led_LoopInMode(Deck) = CType(CreateComposant(GetType(Led), "Led_LoopInMode_" & Deck.ToString("g"), 0, 0, 0), Led)
                             _oof = _Led_LoopInMode(Deck)
@@ -574,7 +574,7 @@ Namespace Presets
                     ' The list key is the LED name without its first four characters, e.g.
                     ' "Led_LoopMode_C" gives "LoopMode_C". This relies on every name here starting
                     ' with the four-character "Led_" prefix.
-                    .LinkedComposants.Add(_oof.Name.Remove(0, 4), NameAndComposant.SelectType.AllElementsOn, Nothing)
+                    .LinkedComposants.Add(_oof.Name.Remove(0, 4), NameAndComposant.SelectType.OnMax, Nothing)
                     .Item(_oof.Name.Remove(0, 4)).Add(_oof)
                     Select Case Deck
                         Case Decks.A, Decks.C
@@ -604,16 +604,16 @@ Namespace Presets
                     ' Forward LED is on for loop note 9 above 70 and off at 70 or below, so
                     ' exactly one rule matches any value. With backward's threshold of 110, a
                     ' value of 71 lights only forward, and 111 lights both.
-                    .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.[Loop], 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Greater, NoteEvent.CompareSourceType.FixedValue, 70))
-                    .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.[Loop], 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.LowerOrEqual, NoteEvent.CompareSourceType.FixedValue, 70))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 70))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 70))
                 End With
             End With
 
             With _Led_Loop_Move_Backward(Deck)
                 With .NotesIn
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.StatusOn, NoteEvent.NoteFuncType.[Loop], 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.Greater, NoteEvent.CompareSourceType.FixedValue, 110))
-                    .Add(New NoteEvent(Composant.EventType.StatusOff, NoteEvent.NoteFuncType.[Loop], 0, 9, NoteEvent.CompareSourceType.TimerStatus, NoteEvent.OperationType.LowerOrEqual, NoteEvent.CompareSourceType.FixedValue, 110))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 110))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 110))
                 End With
             End With
             SetCompChannel(_Led_Loop_Move_Forward(Deck), Deck)

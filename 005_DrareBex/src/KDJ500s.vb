@@ -15,12 +15,13 @@ Namespace Global.DrareBex_KDJ500
         End Sub
 
         ''' <summary>
-        ''' Every KDJ device the driver lists, marked Disconnected and plugged.
+        ''' Every KDJ device the driver lists, marked Disconnected and plugged, as copies free of
+        ''' the driver's collection.
         ''' </summary>
         Public Overrides Function GetDevices() As List(Of DetectedController)
             Dim devices As New List(Of DetectedController)
             For Each d As DetectedController In DrareBex.FTD2XX.FTD2XX.GetDisconnectedDevices()
-                devices.Add(New DetectedController(d.PluginName, d.Name, d.UniqueIdentifier, d.State, d.IsPlugged))
+                devices.Add(CType(d.Clone, DetectedController))
             Next
             Return devices
         End Function

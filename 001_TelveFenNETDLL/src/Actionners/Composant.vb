@@ -1230,7 +1230,9 @@ Xml.Serialization.XmlInclude(GetType(Button)), Xml.Serialization.XmlInclude(GetT
 
                 If _SendStateOnDisabled And SendStateType.Start Then
                     If _IsStart Then
-                        Me.SetStart()
+                        For Each n As NoteEvent In _NotesOut.FindAll(NoteEvent.EventType.Start)
+                            SendStartEvent(Me, n.ToMidiNote(Me, 0, 0), 0)
+                        Next
                     End If
                 End If
 
@@ -1261,7 +1263,9 @@ Xml.Serialization.XmlInclude(GetType(Button)), Xml.Serialization.XmlInclude(GetT
 
                 If _SendStateOnEnabled And SendStateType.Start Then
                     If _IsStart Then
-                        Me.SetStart()
+                        For Each n As NoteEvent In _NotesOut.FindAll(NoteEvent.EventType.Start)
+                            SendStartEvent(Me, n.ToMidiNote(Me, 0, 0), 0)
+                        Next
                     End If
                 End If
 
@@ -1310,7 +1314,7 @@ Xml.Serialization.XmlInclude(GetType(Button)), Xml.Serialization.XmlInclude(GetT
                         Me.Enabled Then
 
                     If _SendStateOnControllerConnection And SendStateType.Change Then
-                        Me.SetValue(_Value, SendStateType.All, SendStateType.None)
+                        Me.SetValue(_Value, SendStateType.Change, SendStateType.Change)
                     End If
 
                     If _SendStateOnControllerConnection And SendStateType.Max Then
@@ -1331,7 +1335,9 @@ Xml.Serialization.XmlInclude(GetType(Button)), Xml.Serialization.XmlInclude(GetT
 
                     If _SendStateOnControllerConnection And SendStateType.Start Then
                         If _IsStart Then
-                            Me.SetStart()
+                            For Each n As NoteEvent In _NotesOut.FindAll(NoteEvent.EventType.Start)
+                                SendStartEvent(Me, n.ToMidiNote(Me, 0, 0), 0)
+                            Next
                         End If
                     End If
 

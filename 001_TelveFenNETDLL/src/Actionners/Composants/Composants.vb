@@ -1231,7 +1231,7 @@ Namespace Actionners.Composants
                 End If
                 '[START]
                 If (_SendStateOnDisabled And SendStateType.Start) <> 0 AndAlso _IsStart Then
-                    SetStart(True)
+                    SetStart(True, True)
                 End If
                 '[STOP]
                 If (_SendStateOnDisabled And SendStateType.Stop) <> 0 AndAlso Not _IsStart Then
@@ -1329,7 +1329,7 @@ Namespace Actionners.Composants
 
                     '[CHANGE]
                     If (_SendStateOnControllerConnection And SendStateType.Change) <> 0 Then
-                        SetValue(Value)
+                        SetValue(Value, SendStateType.Change, SendStateType.Change)
                     End If
 
                     '[MAX]
@@ -1348,7 +1348,7 @@ Namespace Actionners.Composants
 
                     '[START]
                     If (_SendStateOnControllerConnection And SendStateType.Start) <> 0 AndAlso _IsStart Then
-                        SetStart(True)
+                        SetStart(True, True)
                     End If
                     '[STOP]
                     If (_SendStateOnControllerConnection And SendStateType.Stop) <> 0 AndAlso _IsStart Then
@@ -1480,6 +1480,10 @@ Namespace Actionners.Composants
                 ._ChangeValueOnEnabled = _ChangeValueOnEnabled
                 ._ChangeValueOnDisabled = _ChangeValueOnDisabled
                 ._ChangeValueOnControllerConnection = _ChangeValueOnControllerConnection
+
+                ._ChangeStartStopValueOnEnabled = _ChangeStartStopValueOnEnabled
+                ._ChangeStartStopValueOnDisabled = _ChangeStartStopValueOnDisabled
+                ._ChangeStartStopValueOnControllerConnection = _ChangeStartStopValueOnControllerConnection
 
                 ._NumberOfChangeForMaxSpeed = _NumberOfChangeForMaxSpeed
                 ._DateOfLastChange = _DateOfLastChange

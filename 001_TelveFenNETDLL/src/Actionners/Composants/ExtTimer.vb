@@ -47,7 +47,7 @@ Partial Public Class ExtTimer
     ''' <value>Les options de démarrage activées</value>
     ''' <returns>Les options de démarrage activées</returns>
     ''' <remarks></remarks>
-    <XmlAttribute(), ComponentModel.DefaultValue(GetType(StartOnType), "ControllerConnected")> _
+    <XmlAttribute(), ComponentModel.DefaultValue(GetType(StartOnType), "None")> _
     Public Property StartOnMode() As StartOnType
         Get
             Return _StartOnMode
@@ -529,14 +529,14 @@ MaJBoucle:
         SyncLock SyncRoot
             CloneDataTo(New_ExtTimer)
             With New_ExtTimer
-                ._TimerMode = _TimerMode
+                .Mode = _TimerMode
                 ' Clones are added to the copy's existing collection, which its TimerThread
                 ' already references.
                 .TimerEvents.AddRange(_TimerEvents.Clone)
                 .StartOnMode = _StartOnMode
                 .StopOnMode = _StopOnMode
                 ' The copy is started only if the source's timer thread is alive.
-                If _thread.IsAlive Then
+                If _thread IsNot Nothing AndAlso _thread.IsAlive Then
                     .SetTimerStart()
                 Else
                     .SetTimerStop()

@@ -96,7 +96,6 @@ Public Class Folder
     Public Overrides Sub Dispose()
         ' Ne changez pas ce code. Mettez le code nettoyage dans Dispose(ByVal disposing As Boolean).
         Dispose(True)
-        MyBase.Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
 #End Region

@@ -131,7 +131,17 @@ Namespace Actionners.Composants
                 b = MyBase.Remove(item)
                 ' The handler is detached only when the set was actually in the list. This keeps
                 ' Add and Remove paired.
-                If b Then RemoveHandler item.EnabledChanged, AddressOf OnItem_EnabledChanged
+                If b Then
+                    RemoveHandler item.EnabledChanged, AddressOf OnItem_EnabledChanged
+                    ' The active set follows the list: a removed active set is disabled and the
+                    ' selection cleared, otherwise Value is set to the active set's new position.
+                    If Me.ActiveComposants Is item Then
+                        item.Enabled = False
+                        Me.SetActiveComposant(0)
+                    ElseIf Me.ActiveComposants IsNot Nothing Then
+                        Me.SetActiveComposant(Me.IndexOf(Me.ActiveComposants) + 1)
+                    End If
+                End If
                 Return b
             End SyncLock
         End Function
@@ -194,6 +204,8 @@ Namespace Actionners.Composants
         ''' </summary>
         Private Sub SetActiveComposant(ByVal index As Integer)
             SyncLock SyncRoot
+                If index > Me.Count Then index = Me.Count
+                If index < 0 Then index = 0
                 If index = 0 Then
                     MyBase.ChangeValue(MinValue, False, SendStateType.All, SendStateType.None)
                     Me.ActiveComposants = Nothing

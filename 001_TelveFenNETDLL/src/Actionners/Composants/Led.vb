@@ -132,11 +132,11 @@ Namespace Actionners.Composants
                 Return Me._TimerOnON
             End Get
             Set(ByVal value As LinkedComposant)
-                ' Nothing clears the phase to False. A timer resets the phase to True and is
+                ' Nothing resets the phase to True for a steady light. A timer resets the phase to True and is
                 ' reparented to this Led before the WithEvents field rebinds to it.
                 SyncLock Me.SyncRoot
                     If value Is Nothing Then
-                        Me._BlinkStateOnON = False
+                        Me._BlinkStateOnON = True
                         Me._TimerOnON = Nothing
                     Else
                         Me._BlinkStateOnON = True
@@ -431,8 +431,9 @@ Namespace Actionners.Composants
                 Call MyBase.CloneDataTo(result)
 
                 With result
-                    ._TimerOnON = If(Me._TimerOnON Is Nothing, Nothing, CType(Me._TimerOnON.Clone, LinkedComposant))
-                    ._TimerOnOFF = If(Me._TimerOnOFF Is Nothing, Nothing, CType(Me._TimerOnOFF.Clone, LinkedComposant))
+                    ' The copy keeps its own links, parented to it, pointed at the same paths.
+                    If Me._TimerOnON Is Nothing Then .TimerToBlinkOnOn = Nothing Else ._TimerOnON.CompPath = Me._TimerOnON.CompPath
+                    If Me._TimerOnOFF Is Nothing Then .TimerToBlinkOnOff = Nothing Else ._TimerOnOFF.CompPath = Me._TimerOnOFF.CompPath
 
                     ._BlinkStateOnON = Me._BlinkStateOnON
                     ._BlinkStateOnOFF = Me._BlinkStateOnOFF

@@ -187,7 +187,7 @@ Public Class ExtTimer
     ''' </summary>
     Private _threadLock As Object
     Private _TimerEvents As ExtTimerEventCollection
-    Private _TimerMode As TimerType
+    Private _TimerMode As TimerType = TimerType.One
 
 #End Region
 
@@ -212,6 +212,7 @@ Public Class ExtTimer
             ' The thread is created here but started only by the first SetTimerStart or
             ' SetTimerRearm.
             _thread = New Thread(AddressOf _TimerThread.ThreadProc)
+            _thread.IsBackground = True
         End SyncLock
     End Sub
 
@@ -318,7 +319,7 @@ Public Class ExtTimer
                 MyBase.SetValue(ExtTimerEvent.Value, Composant.SendStateType.Change, Composant.SendStateType.None)
                 RaiseEvent [Event](Me, New ExtTimerEventEventArgs(ExtTimerEvent))
             Case TelveFenNET_DLL.Actionners.ExtTimerEvent.EventType.Down
-                MyBase.SetDown(Value, Composant.SendStateType.Down)
+                MyBase.SetDown(ExtTimerEvent.Value, Composant.SendStateType.Down)
                 RaiseEvent [Event](Me, New ExtTimerEventEventArgs(ExtTimerEvent))
             Case TelveFenNET_DLL.Actionners.ExtTimerEvent.EventType.MaxValueEvent
                 MyBase.SetMax(Composant.SendStateType.Max)

@@ -248,7 +248,14 @@ Namespace Actionners
     Private Sub _NameAndComposant_Removed(ByVal sender As Object, ByVal e As ItemBaseRemovedEventArgs) Handles _NameAndComposantCollection.ItemBaseRemoved
         Dim cc As ComposantCollection = Me.GetGroup(e.RemovedItemBase.Name)
         If Not cc Is Nothing Then
+            Dim removedPosition As Integer = Me.IndexOf(cc) + 1
             Me.Remove(cc)
+            If Me.ActiveComposants Is cc Then
+                cc.Enabled = False
+                Me.SetActiveComposant(0)
+            ElseIf removedPosition < CInt(Me.Value) Then
+                Me.SetActiveComposant(CInt(Me.Value) - 1)
+            End If
         End If
     End Sub
 
@@ -305,6 +312,8 @@ Namespace Actionners
     ''' example, value 2 activates the second set, at index 1.
     ''' </summary>
     Private Sub SetActiveComposant(ByVal index As Integer)
+        If index > Me.Count Then index = Me.Count
+        If index < 0 Then index = 0
         If index = 0 Then
             MyBase.ChangeValue(Me.MinValue, , Composant.SendStateType.All)
             Me.ActiveComposants = Nothing
@@ -330,10 +339,11 @@ Namespace Actionners
             End If
         End If
         Me.disposedValue = True
+        MyBase.Dispose(disposing)
     End Sub
 
     Public Overrides Sub Dispose()
-        MyBase.Dispose(True)
+        Me.Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
 #End Region
@@ -381,7 +391,6 @@ Namespace Actionners
     End Sub
 
     Private Sub _ActionAndComposantCollection_Direct(ByVal sender As Object, ByVal e As ActionAndComposantChangeEventArgs) Handles _ActionAndComposantCollection.Direct
-        Debugger.Break()
         If Me.Count Then Me.SetActiveComposant(e.DirectValue)
     End Sub
 #End Region

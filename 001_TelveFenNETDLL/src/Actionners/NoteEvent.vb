@@ -244,7 +244,7 @@ Namespace Actionners
               Case CompareSourceType.MidiMinValue
                 s.Velocity = 0
               ' There is no incoming note here whose velocity could be read, so no note can be
-              ' built. This also makes Compare return MidiNoteIsDifferent for such events.
+              ' built. Compare builds its own test note for such events.
               Case CompareSourceType.MidiNoteVelocity
                 'NA -> Not possible
                 ToMidiNote = Nothing
@@ -348,6 +348,17 @@ Namespace Actionners
             ' The test note is built without DeltaValue or speed, so only its channel, function
             ' and key are used here. The velocity is not compared.
             Dim testValue As Midi.MidiNote = ToMidiNote(Comp)
+            If testValue Is Nothing AndAlso _CompareSourceA = CompareSourceType.MidiNoteVelocity AndAlso _NoteFunc <> NoteFuncType.NoMidiNote Then
+              testValue = New Midi.MidiNote(_Chan, 0, _Key, 0)
+              Select Case _NoteFunc
+                Case NoteFuncType.NoteOn
+                  testValue.Function = Midi.Func.NoteOn
+                Case NoteFuncType.NoteOff
+                  testValue.Function = Midi.Func.NoteOff
+                Case NoteFuncType.ControlChange
+                  testValue.Function = Midi.Func.ControlChange
+              End Select
+            End If
             ' If this event defines no MIDI note, or there is no incoming note, the result counts
             ' as a different note and not as a false condition.
             If testValue Is Nothing Or Note Is Nothing Then
@@ -613,6 +624,9 @@ Namespace Actionners
             oldControler.RemoveNotesIn(fileName)
           End If
 
+          _IsNoteIn = False
+          _IsVirtualComposant = False
+
           If Not _Composant Is Nothing Then
             If _Composant.NotesIn.Contains(Me) Then
               If Not _Controller Is Nothing Then
@@ -626,8 +640,8 @@ Namespace Actionners
                 End If
               End If
             Else
-              ' Clearing only this flag stops OnPropertiesChanged from re-registering the event.
-              ' The virtual flag keeps its old value.
+              ' Clearing this flag stops OnPropertiesChanged from re-registering the event.
+              ' Both flags were already cleared above.
               _IsNoteIn = False
             End If
           End If

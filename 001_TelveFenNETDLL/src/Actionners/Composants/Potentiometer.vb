@@ -282,11 +282,11 @@ Public Class Potentiometer
         Else
             'Disabled : (non class internal event) Physique pot has moved since last value memorized for logic pot _LastValueBeforeDisabled
             _FirstValueReceived = True
-            ' sender must be a Composant or the cast throws. The direction is measured against the
-            ' current _Value, not _LastValueBeforeDisabled.
-            If CType(sender, Composant).Value > _Value Then
+            ' sender must be a Composant or the cast throws. The direction is measured against
+            ' _LastValueBeforeDisabled, not the current _Value.
+            If CType(sender, Composant).Value > _LastValueBeforeDisabled Then
                 _IsMovedWhileDisabled = IsMovedWhileDisabledType.MoveUp
-            ElseIf CType(sender, Composant).Value < _Value Then
+            ElseIf CType(sender, Composant).Value < _LastValueBeforeDisabled Then
                 _IsMovedWhileDisabled = IsMovedWhileDisabledType.MoveDown
             Else
                 _IsMovedWhileDisabled = IsMovedWhileDisabledType.NoMove

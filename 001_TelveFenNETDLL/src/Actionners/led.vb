@@ -391,6 +391,10 @@ Public Class Led : Inherits Composant
         ' The flag keeps base cleanup to one run, including the case where MyBase.Dispose() below
         ' calls back into this override.
         If Not Me.disposedValue Then
+            If disposing Then
+                Me._TimerOnON = Nothing
+                Me._TimerOnOFF = Nothing
+            End If
             MyBase.Dispose(disposing)
         End If
         Me.disposedValue = True

@@ -220,7 +220,7 @@ Namespace Controllers
             Set(ByVal value As Controller)
                 SyncLock Me.SyncRoot
                     If Me.Contains(PluginName, Name, UniqueIdentifier) Then
-                        Me(PluginName, Name, UniqueIdentifier) = value
+                        Me(Me.IndexOf(Me(PluginName, Name, UniqueIdentifier))) = value
                     Else
                         Throw New Exception(String.Format("Controller (PluginName:{0}, Name:{1},UniqueIdentifier:{2}) not found.", PluginName, Name, UniqueIdentifier))
                     End If
@@ -245,7 +245,7 @@ Namespace Controllers
             Set(ByVal value As Controller)
                 SyncLock Me.SyncRoot
                     If Me.Contains(PluginName, UniqueIdentifier) Then
-                        Me(PluginName, UniqueIdentifier) = value
+                        Me(Me.IndexOf(Me(PluginName, UniqueIdentifier))) = value
                     Else
                         Throw New Exception(String.Format("Controller (PluginName:{0}, UniqueIdentifier:{1}) not found.", PluginName, UniqueIdentifier))
                     End If
@@ -493,7 +493,13 @@ Namespace Controllers
                 Thread.Sleep(1500)
                 Try
                     Do
-                        _ItemsDetectedCallBack.Invoke(_Controllers.GetAllDevices)
+                        Try
+                            _ItemsDetectedCallBack.Invoke(_Controllers.GetAllDevices)
+                        Catch ex As ThreadAbortException
+                            Throw
+                        Catch ex As Exception
+                            ' A failed scan is skipped; the next pass tries again.
+                        End Try
                         Thread.Sleep(_Time) 'attendre x seconde
                     Loop
                 Catch ex As ThreadAbortException
@@ -542,7 +548,11 @@ Namespace Controllers
                             Case Controller.StateType.Connected, Controller.StateType.Connecting
                                 cont.SendMidiNoteIn(newNote)
                             Case Controller.StateType.Disconnected, Controller.StateType.Disconnecting
-                                If ControllersWaitingForAutoConnect.ContainsKey(cont.Name) Then cont.SendMidiNoteIn(newNote)
+                                Dim isWaiting As Boolean
+                                SyncLock _ContWaitingForPlugLock
+                                    isWaiting = ControllersWaitingForAutoConnect.ContainsKey(cont.Name)
+                                End SyncLock
+                                If isWaiting Then cont.SendMidiNoteIn(newNote)
                         End Select
                     End SyncLock
                 Next

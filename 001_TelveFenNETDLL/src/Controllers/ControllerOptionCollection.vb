@@ -56,7 +56,7 @@ Public Class ControllerOptionCollection
                 RaiseEvent ItemChanging(Me.Item(name), e)
                 ' An ItemChanging handler can stop the replacement by setting Cancel to True.
                 If e.Cancel = False Then
-                    Me.Item(value.Name) = value
+                    MyBase.Item(MyBase.IndexOf(Me.Item(value.Name))) = value
                     RaiseEvent ItemChanged(Me, New ControllerOptionsChangedEventArgs(Me.Item(name)))
                 End If
             Else

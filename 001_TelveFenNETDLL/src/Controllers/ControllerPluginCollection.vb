@@ -34,8 +34,8 @@ Namespace Controllers
             If plugName.Length = 4 Then
                 Dim plugin As ControllerPlugin = Nothing
                 If plugName(0) = "TelveFenNET" And plugName(1) = "Plugin" Then
-                    ' The assembly is named here by file.Name only, not by its full path.
-                    plugin = AppDomain.CurrentDomain.CreateInstanceFromAndUnwrap(file.Name, plugName(2) & "_" & plugName(3) & "." & plugName(3) & "s")
+                    ' The assembly is named here by its full path.
+                    plugin = AppDomain.CurrentDomain.CreateInstanceFromAndUnwrap(file.FullName, plugName(2) & "_" & plugName(3) & "." & plugName(3) & "s")
                     plugin.File = file
                     Add(plugin)
                 Else

@@ -72,7 +72,7 @@ Namespace Controllers
             Set(value As DetectedController)
                 SyncLock SyncRoot()
                     If Me.Contains(PluginName, Name, UniqueIdentifier) Then
-                        Item(PluginName, Name, UniqueIdentifier) = value
+                        MyBase.Item(Me.IndexOf(PluginName, Name, UniqueIdentifier)) = value
                     Else
                         Throw New Exception(String.Format("Detected Controller (PluginName:{0}, Name:{1},UniqueIdentifier:{2}) not found.", PluginName, Name, UniqueIdentifier))
                     End If
@@ -97,7 +97,7 @@ Namespace Controllers
             Set(value As DetectedController)
                 SyncLock SyncRoot()
                     If Me.Contains(PluginName, UniqueIdentifier) Then
-                        Item(PluginName, UniqueIdentifier) = value
+                        MyBase.Item(Me.IndexOf(PluginName, UniqueIdentifier)) = value
                     Else
                         Throw New Exception(String.Format("Detected Controller (PluginName:{0}, UniqueIdentifier:{1}) not found.", PluginName, UniqueIdentifier))
                     End If

@@ -45,7 +45,7 @@ Namespace Controllers.Options
                         ' lock.
                         RaiseEvent ItemChanging(Me(name), Changing)
                         If Changing.Cancel = False Then
-                            Me(value.Name) = value
+                            Me(Me.IndexOf(old)) = value
                             RaiseEvent ItemChanged(Me, New ControllerOptionsChangedEventArgs(Me(name)))
                         End If
                     Else

@@ -73,11 +73,13 @@ Public MustInherit Class ItemBaseCollection(Of T As ItemBase)
                 If _AutoName <> value Then
                     If value Then
                         For Each Item As T In Me
+                            RemoveHandler Item.NameChanging, AddressOf OnItemBaseNameChanging
                             AddHandler Item.NameChanging, AddressOf OnItemBaseNameChanging
                         Next
                     Else
                         For Each Item As T In Me
                             RemoveHandler Item.NameChanging, AddressOf OnItemBaseNameChanging
+                            AddHandler Item.NameChanging, AddressOf OnItemBaseNameChanging
                         Next
                     End If
                     _AutoName = value
@@ -171,7 +173,7 @@ Public MustInherit Class ItemBaseCollection(Of T As ItemBase)
             Try
                 AddT(Item, index)
             Catch ex As Exception
-                Throw New Exception("Unable to insert item(" & Item.ToString.Replace(vbNewLine, ", ") & ") at index=" & index.ToString, ex)
+                Throw New Exception("Unable to insert item(" & If(Item Is Nothing, "Nothing", Item.ToString.Replace(vbNewLine, ", ")) & ") at index=" & index.ToString, ex)
             End Try
         End SyncLock
     End Sub
@@ -357,7 +359,9 @@ Public MustInherit Class ItemBaseCollection(Of T As ItemBase)
     ''' <see cref="Insert" />
     Public Overridable Function Remove(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Remove
         SyncLock SyncRoot
-            Return Remove(IndexOf(item))
+            Dim index As Integer = IndexOf(item)
+            If index < 0 Then Return False
+            Return Remove(index)
         End SyncLock
     End Function
 
@@ -379,8 +383,8 @@ Public MustInherit Class ItemBaseCollection(Of T As ItemBase)
     ''' <returns>True if removed.</returns>
     Public Overridable Function Remove(ByVal index As Integer) As Boolean
         SyncLock SyncRoot
-            ' An index outside the list throws. Remove(item) and Remove(name) pass -1 for an
-            ' unknown item, so they throw ArgumentOutOfRangeException as well.
+            ' An index outside the list throws. Remove(name) passes -1 for an unknown name,
+            ' so it throws ArgumentOutOfRangeException as well.
             If index >= 0 And index < Me.Count Then
                 Dim Item As T
                 Item = _List(index)
@@ -449,7 +453,7 @@ Public MustInherit Class ItemBaseCollection(Of T As ItemBase)
     Public Overridable Function Contains(ByVal item As T) As Boolean Implements System.Collections.Generic.ICollection(Of T).Contains
         ' Nothing is never in the list, so it is answered without taking a lock.
         If item Is Nothing Then Return False
-        SyncLock item.SyncRoot
+        SyncLock SyncRoot
             Return _List.Contains(item)
         End SyncLock
     End Function

@@ -189,7 +189,7 @@ Namespace XMLHelper
 
                 ' The collection's attributes must be written before the items, because the
                 ' writer cannot add attributes once child elements are written.
-                PropertiesWriteXml(col, writer, propNameToExclude)
+                PropertiesWriteXml(col, writer, propNameToExclude, propToReplace)
 
                 Dim tmp As Object
 

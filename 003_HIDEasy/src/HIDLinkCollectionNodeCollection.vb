@@ -90,6 +90,7 @@ Public Class HIDLinkCollectionNodeCollection
     Friend Overridable Sub Insert(ByVal index As Integer, ByVal item As HIDLinkCollectionNode) Implements IList(Of HIDLinkCollectionNode).Insert
         SyncLock Me.SyncRoot
             _List.Insert(index, item)
+            item.Parent = Me
         End SyncLock
     End Sub
 
@@ -101,7 +102,9 @@ Public Class HIDLinkCollectionNodeCollection
         End Get
         Friend Set(ByVal value As HIDLinkCollectionNode)
             SyncLock Me.SyncRoot
+                _List.Item(index).Parent = Nothing
                 _List.Item(index) = value
+                value.Parent = Me
             End SyncLock
         End Set
     End Property
@@ -111,6 +114,7 @@ Public Class HIDLinkCollectionNodeCollection
         Dim node As HIDLinkCollectionNode = Me.Item(index)
         SyncLock Me.SyncRoot
             _List.RemoveAt(index)
+            node.Parent = Nothing
         End SyncLock
     End Sub
 
@@ -322,6 +326,9 @@ Public Class HIDLinkCollectionNodeCollection
         ' nothing.
         If Not Me.disposedValue Then
             If disposing Then
+                For Each node As HIDLinkCollectionNode In _List
+                    node.Parent = Nothing
+                Next
                 _List.Clear()
                 _List = Nothing
             End If

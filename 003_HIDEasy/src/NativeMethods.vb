@@ -42,7 +42,7 @@ Friend NotInheritable Class NativeMethods
         FILE_FLAG_OPEN_NO_RECALL = &H100000
         FILE_FLAG_OPEN_REPARSE_POINT = &H200000
         FILE_FLAG_OVERLAPPED = &H40000000
-        FILE_FLAG_POSIX_SEMANTICS = &H100000
+        FILE_FLAG_POSIX_SEMANTICS = &H1000000
         FILE_FLAG_RANDOM_ACCESS = &H10000000
         FILE_FLAG_SEQUENTIAL_SCAN = &H8000000
         FILE_FLAG_WRITE_THROUGH = &H80000000
@@ -173,8 +173,8 @@ Friend NotInheritable Class NativeMethods
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
     Friend Structure OVERLAPPED
-        Dim Internal As Integer
-        Dim InternalHigh As Integer
+        Dim Internal As IntPtr
+        Dim InternalHigh As IntPtr
         Dim Offset As Integer
         Dim OffsetHigh As Integer
         Dim hEvent As IntPtr
@@ -274,12 +274,12 @@ Friend NotInheritable Class NativeMethods
     ''' Uses the same two-call pattern, with RequiredSize counted in bytes. A string property is
     ''' UTF-16 with a terminating null, so a five-character name needs 12 bytes.
     ''' </summary>
-    <Runtime.InteropServices.DllImport("setupapi.dll", SetLastError:=True)> _
+    <Runtime.InteropServices.DllImport("setupapi.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode, SetLastError:=True)> _
     Public Shared Function SetupDiGetDeviceRegistryProperty( _
         ByVal DeviceInfoSet As Microsoft.Win32.SafeHandles.SafeFileHandle, _
         ByRef DeviceInfoData As SP_DEVINFO_DATA, _
         ByVal [Property] As FLAGS_SPDRP, _
-        ByRef PropertyRegDataType As Microsoft.Win32.SafeHandles.SafeFileHandle, _
+        ByRef PropertyRegDataType As Integer, _
         ByVal PropertyBuffer() As Byte, _
         ByVal PropertyBufferSize As Integer, _
         ByRef RequiredSize As Integer _
@@ -289,12 +289,12 @@ Friend NotInheritable Class NativeMethods
     ''' <summary>
     ''' The IntPtr overload allows passing IntPtr.Zero with size 0 for the first, size-only call.
     ''' </summary>
-    <Runtime.InteropServices.DllImport("setupapi.dll", SetLastError:=True)> _
+    <Runtime.InteropServices.DllImport("setupapi.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode, SetLastError:=True)> _
     Public Shared Function SetupDiGetDeviceRegistryProperty( _
         ByVal DeviceInfoSet As Microsoft.Win32.SafeHandles.SafeFileHandle, _
         ByRef DeviceInfoData As SP_DEVINFO_DATA, _
         ByVal [Property] As FLAGS_SPDRP, _
-        ByRef PropertyRegDataType As Microsoft.Win32.SafeHandles.SafeFileHandle, _
+        ByRef PropertyRegDataType As Integer, _
         ByVal PropertyBuffer As IntPtr, _
         ByVal PropertyBufferSize As Integer, _
         ByRef RequiredSize As Integer _

@@ -95,8 +95,8 @@ Public Class AdvancedOptions
             End If
             Dim ControllerOptionColl As ControllerOptionCollection = TryCast(Item, ControllerOptionCollection)
             ' In normal mode an options collection is opened and its first child selected. This
-            ' needs at least one child node to exist at this point.
-            If ControllerOptionColl IsNot Nothing AndAlso _ShowOptions = ShowOptionsType.Normal Then
+            ' is skipped when the node has no child node at this point.
+            If ControllerOptionColl IsNot Nothing AndAlso _ShowOptions = ShowOptionsType.Normal AndAlso NewNode.Nodes.Count > 0 Then
                 NewNode.Expand()
                 NewNode.Nodes(0).EnsureVisible()
                 TV.SelectedNode = NewNode.Nodes(0)
@@ -151,7 +151,7 @@ Public Class AdvancedOptions
                             End If
                             typ = typ.BaseType
                         Loop
-                        If isCollection Then
+                        If isCollection AndAlso PropDesc.GetValue(Node.Tag) IsNot Nothing Then
                             Init_Nodes(CType(PropDesc.GetValue(Node.Tag), TelveFenNET_DLL.ItemBase), Node)
                         End If
                     ElseIf PropDesc.IsBrowsable Then
@@ -164,7 +164,7 @@ Public Class AdvancedOptions
                             End If
                             typ = typ.BaseType
                         Loop
-                        If isLinked Then
+                        If isLinked AndAlso PropDesc.GetValue(Node.Tag) IsNot Nothing Then
                             Init_Nodes(CType(PropDesc.GetValue(Node.Tag), TelveFenNET_DLL.ItemBase), Node)
                         End If
 
@@ -245,6 +245,8 @@ Public Class AdvancedOptions
                     Catch ex As System.InvalidCastException
                         _UC_Composant.ItemBase = Nothing
                         Lbl_Path.Text = ""
+                        ListBoxMidiIn.Items.Clear()
+                        ListBoxMidiOut.Items.Clear()
                         Exit Sub
                     End Try
                     Lbl_Path.Text = Item.Path

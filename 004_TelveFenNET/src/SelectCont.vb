@@ -700,8 +700,8 @@ Public Class SelectCont
                             SyncLock Controller.SyncRoot
                                 If My.Settings.CurrentController_Presets_PresetSelected_Name.Length > 0 Then
                                     If Controller.Presets.Contains(My.Settings.CurrentController_Presets_PresetSelected_Name) Then
-                                        If Not Controller.Presets.PresetSelected Is Nothing _
-                                            AndAlso Not Controller.Presets.PresetSelected.Name = My.Settings.CurrentController_Presets_PresetSelected_Name Then
+                                        If Controller.Presets.PresetSelected Is Nothing _
+                                            OrElse Not Controller.Presets.PresetSelected.Name = My.Settings.CurrentController_Presets_PresetSelected_Name Then
                                             Controller.Presets.PresetSelected = Controller.Presets.Item(My.Settings.CurrentController_Presets_PresetSelected_Name)
                                         End If
 
@@ -1024,7 +1024,10 @@ Public Class SelectCont
             ret = False
             ' _NoRefreshList is True while the drop-down is open. This stops the list from being
             ' rebuilt under the user's open list.
-            If _NoRefreshList Then Exit Sub
+            If _NoRefreshList Then
+                RefreshInProgress = False
+                Exit Sub
+            End If
 
             Dim SelectedCont As DetectedController
             Try
@@ -1292,6 +1295,7 @@ Public Class SelectCont
                 Me.MidiInToolStripMenuItem.Enabled = False
                 AddErrorInfos(Nothing, "Unable to refresh Midi Port In List", ex)
                 _CurrentMidiInName = ""
+                RefreshInProgress = False
                 Exit Sub
             End Try
 
@@ -1305,7 +1309,7 @@ Public Class SelectCont
                 Else
                     Me.CBxMidiIn.Enabled = True
                     Me.MidiInToolStripMenuItem.Enabled = True
-                    If OldIndex = -1 Then
+                    If OldIndex = -1 OrElse OldIndex >= Me.CBxMidiIn.Items.Count Then
                         Me.CBxMidiIn.SelectedIndex = 0
                     Else
                         Me.CBxMidiIn.SelectedIndex = OldIndex
@@ -1392,6 +1396,7 @@ Public Class SelectCont
                 Me.MidiOutToolStripMenuItem.Enabled = False
                 AddErrorInfos(Nothing, "Unable to refresh Midi Port Out List", ex)
                 _CurrentMidiOutName = ""
+                RefreshInProgress = False
                 Exit Sub
             End Try
 
@@ -1403,7 +1408,7 @@ Public Class SelectCont
                 Else
                     Me.CBxMidiOut.Enabled = True
                     Me.MidiOutToolStripMenuItem.Enabled = True
-                    If OldIndex = -1 Then
+                    If OldIndex = -1 OrElse OldIndex >= Me.CBxMidiOut.Items.Count Then
                         Me.CBxMidiOut.SelectedIndex = 0
                     Else
                         Me.CBxMidiOut.SelectedIndex = OldIndex

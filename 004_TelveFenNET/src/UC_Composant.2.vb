@@ -47,7 +47,7 @@ Public Class UC_Composant
         Set(ByVal value As ItemBase)
             _ItemBase = value
             ' Nothing logs the change and clears the grid without trying any cast.
-            If _ItemBase Is Nothing Then AddMessage("No selection") : PGrid.SelectedObject = Nothing : Exit Property
+            If _ItemBase Is Nothing Then AddMessage("No selection") : _Composant = Nothing : _Composants = Nothing : _Controller = Nothing : _options = Nothing : _option = Nothing : PGrid.SelectedObject = Nothing : Exit Property
 
             ' Each block tries one cast. A failed CType throws InvalidCastException, which turns
             ' into Nothing, so each typed field ends up holding either the selection or Nothing.
@@ -222,7 +222,9 @@ Public Class UC_Composant
     Private Sub AddMessage(ByVal EventName As String, Optional ByVal Note As MidiNote = Nothing)
         Dim msg As String = EventName
         If Note IsNot Nothing Then msg &= " (" & Note.ToString & ")"
-        _msgQueueContMsg.Enqueue(New DateAndMessage(msg))
+        SyncLock _msgQueueContMsg
+            _msgQueueContMsg.Enqueue(New DateAndMessage(msg))
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Builds "&lt;event&gt;[: &lt;state&gt;][ (Note: ...)]". For example, a slider Up event with
@@ -261,7 +263,9 @@ Public Class UC_Composant
         If e.NewNote Is Nothing Then MsgNote = "" Else MsgNote = " (Note: " & e.NewNote.ToString & ")"
         ' An empty state leaves out the ": " separator. Slider MaxValue, MinValue, Start and Stop
         ' events, and Functions items, come out as the event name alone.
-        _msgQueueContMsg.Enqueue(New DateAndMessage([Event].ToString("g") & IIf(MsgState.Length = 0, "", ": " & MsgState).ToString & MsgNote))
+        SyncLock _msgQueueContMsg
+            _msgQueueContMsg.Enqueue(New DateAndMessage([Event].ToString("g") & IIf(MsgState.Length = 0, "", ": " & MsgState).ToString & MsgNote))
+        End SyncLock
     End Sub
 
     'Thread safe
@@ -286,23 +290,28 @@ Public Class UC_Composant
             If notauto Then Exit Sub
             notauto = True
             Try
-                If _msgQueueContMsg.Count > 0 Then
-                    With LBx_Events
-                        ' BeginUpdate must be paired with the EndUpdate below, or the list stops
-                        ' repainting.
-                        .BeginUpdate() 'saving 20 ms for a only few items added : is really fasten the interface !
-                        While _msgQueueContMsg.Count >= 1
-                            ' Keeps at most 100 lines by dropping the oldest first.
-                            If .Items.Count >= 100 Then .Items.RemoveAt(0)
-                            .Items.Add(_msgQueueContMsg.Dequeue.ToString)
-                        End While
-                        Dim lastIdx As Integer = .Items.Count - 1
-                        ' Selecting the last line scrolls it into view. At least one item was just
-                        ' added, so the index is never -1.
-                        .SelectedIndex = lastIdx
-                        .EndUpdate()
-                    End With
-                End If
+                SyncLock _msgQueueContMsg
+                    If _msgQueueContMsg.Count > 0 Then
+                        With LBx_Events
+                            ' BeginUpdate must be paired with the EndUpdate below, or the list stops
+                            ' repainting.
+                            .BeginUpdate() 'saving 20 ms for a only few items added : is really fasten the interface !
+                            Try
+                                While _msgQueueContMsg.Count >= 1
+                                    ' Keeps at most 100 lines by dropping the oldest first.
+                                    If .Items.Count >= 100 Then .Items.RemoveAt(0)
+                                    .Items.Add(_msgQueueContMsg.Dequeue.ToString)
+                                End While
+                                Dim lastIdx As Integer = .Items.Count - 1
+                                ' Selecting the last line scrolls it into view. At least one item was just
+                                ' added, so the index is never -1.
+                                .SelectedIndex = lastIdx
+                            Finally
+                                .EndUpdate()
+                            End Try
+                        End With
+                    End If
+                End SyncLock
             Catch ex As NullReferenceException
                 'done;
             End Try
@@ -330,10 +339,10 @@ Public Class UC_Composant
 #End Region
 
     Private Sub UC_Composant_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
-        ' Clearing the WithEvents field detaches the Composant event handlers.
-        _Composant = Nothing
+        ' Clearing the WithEvents fields detaches their event handlers.
+        _Composant = Nothing : _Composants = Nothing : _Controller = Nothing : _options = Nothing : _option = Nothing : _ItemBase = Nothing
         'stopping the timer
-        _timer.Change(0, Integer.MaxValue)
+        _timer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         ' Once the timer is disposed, no new callbacks are queued. A callback that is already
         ' running relies on the IsDisposed check and the ObjectDisposedException catch in
         ' RefreshEventsList.

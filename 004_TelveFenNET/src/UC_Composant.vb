@@ -43,6 +43,11 @@ Public Class UC_Composant
         Set(ByVal value As TelveFenNET_DLL.ItemBase)
             _ItemBase = value
             If _ItemBase Is Nothing Then
+                Me._Composant = Nothing
+                Me._Composants = Nothing
+                Me._Controller = Nothing
+                Me._options = Nothing
+                Me._option = Nothing
                 AddMessage("No selection")
                 PGrid.SelectedObject = Nothing
             Else
@@ -235,7 +240,9 @@ Public Class UC_Composant
     Private Sub AddMessage(ByVal EventName As String, Optional ByVal Note As MidiNote = Nothing)
         Dim _EventName As String = EventName
         If Note IsNot Nothing Then _EventName += " (" & Note.ToString & ")"
-        _msgQueueContMsg.Enqueue(New DateAndMessage(_EventName))
+        SyncLock _msgQueueContMsg
+            _msgQueueContMsg.Enqueue(New DateAndMessage(_EventName))
+        End SyncLock
     End Sub
 
     Private Sub AddComposantEvent(ByVal sender As Composant, ByVal e As ComposantChangeEventArgs)
@@ -277,11 +284,15 @@ Public Class UC_Composant
         End If
         ' An empty value drops the colon, e.g. "Up: 40 (+2)" versus a bare
         ' event name, followed by the note text when there is one.
-        _msgQueueContMsg.Enqueue(New DateAndMessage(e.Event.ToString("g") & IIf(_value.Length = 0, "", ": " & _value).ToString & NoteValue))
+        SyncLock _msgQueueContMsg
+            _msgQueueContMsg.Enqueue(New DateAndMessage(e.Event.ToString("g") & IIf(_value.Length = 0, "", ": " & _value).ToString & NoteValue))
+        End SyncLock
     End Sub
 
     Private Sub AddComposantMidiInEvent(ByVal sender As Composant, ByVal e As TelveFenNET_DLL.Actionners.Composants.ComposantReceivedMidiNoteEventArgs)
-        _msgQueueContMsg.Enqueue(New DateAndMessage("ReceiveMidiIn: " & e.NewNote.ToString))
+        SyncLock _msgQueueContMsg
+            _msgQueueContMsg.Enqueue(New DateAndMessage("ReceiveMidiIn: " & e.NewNote.ToString))
+        End SyncLock
     End Sub
 
     Private Sub RefreshEventsList(ByVal stateInfo As Object)
@@ -305,25 +316,30 @@ Public Class UC_Composant
             Else
                 _RFELinProcess = True
                 Try
-                    If _msgQueueContMsg.Count > 0 Then
-                        With LBx_Events
-                            .BeginUpdate()
-                            ' Everything queued since the last tick is moved into the list in one
-                            ' BeginUpdate/EndUpdate pass.
-                            While _msgQueueContMsg.Count >= 1
-                                ' The list keeps at most 100 entries; the oldest line is dropped
-                                ' before each new one is added.
-                                If .Items.Count >= 100 Then
-                                    .Items.RemoveAt(0)
-                                End If
-                                .Items.Add(_msgQueueContMsg.Dequeue.ToString)
-                            End While
-                            Dim LastItem As Integer = .Items.Count - 1
-                            ' Selecting the newest entry scrolls the list box to the bottom.
-                            .SelectedIndex = LastItem
-                            .EndUpdate()
-                        End With
-                    End If
+                    SyncLock _msgQueueContMsg
+                        If _msgQueueContMsg.Count > 0 Then
+                            With LBx_Events
+                                .BeginUpdate()
+                                Try
+                                    ' Everything queued since the last tick is moved into the list in one
+                                    ' BeginUpdate/EndUpdate pass.
+                                    While _msgQueueContMsg.Count >= 1
+                                        ' The list keeps at most 100 entries; the oldest line is dropped
+                                        ' before each new one is added.
+                                        If .Items.Count >= 100 Then
+                                            .Items.RemoveAt(0)
+                                        End If
+                                        .Items.Add(_msgQueueContMsg.Dequeue.ToString)
+                                    End While
+                                    Dim LastItem As Integer = .Items.Count - 1
+                                    ' Selecting the newest entry scrolls the list box to the bottom.
+                                    .SelectedIndex = LastItem
+                                Finally
+                                    .EndUpdate()
+                                End Try
+                            End With
+                        End If
+                    End SyncLock
                 Catch eX As NullReferenceException
                     'do nothing
                 End Try
@@ -383,9 +399,13 @@ Public Class UC_Composant
 
     Private Sub UC_Composant_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
         Me._Composant = Nothing
-        ' A due time of 0 with an Integer.MaxValue period leaves one immediate callback and no
-        ' further repeats before the timer is disposed.
-        _timer.Change(0, Integer.MaxValue)
+        Me._Composants = Nothing
+        Me._Controller = Nothing
+        Me._options = Nothing
+        Me._option = Nothing
+        Me._ItemBase = Nothing
+        ' An infinite due time and period stop further callbacks before the timer is disposed.
+        _timer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         _timer.Dispose()
         _timer = Nothing
 

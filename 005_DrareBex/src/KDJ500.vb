@@ -1006,7 +1006,7 @@ Public Class KDJ500
                         ' Mode ou Controller
                         Dim Mode As String = ""
                         ' Collects characters up to the first zero byte.
-                        For i As Integer = 1 To NewMessage.Length - 1
+                        For i As Integer = 1 To NewMessage.Length - 2
                             If NewMessage(i) = 0 Then Exit For
                             Mode += ChrW(NewMessage(i))
                         Next
@@ -1026,7 +1026,7 @@ Public Class KDJ500
                         ' Mode ou Controller
                         Dim Mode As String = ""
                         ' Collects characters up to the first zero byte.
-                        For i As Integer = 1 To NewMessage.Length - 1
+                        For i As Integer = 1 To NewMessage.Length - 2
                             If NewMessage(i) = 0 Then Exit For
                             Mode += ChrW(NewMessage(i))
                         Next

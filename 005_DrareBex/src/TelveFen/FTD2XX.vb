@@ -366,11 +366,14 @@ Public Class FTD2XX
             _thread = Nothing
         End If
 
-        Dim status As StatusCode = FT_Close(_Handle)
-        ' If the close fails, this throws before _IsConnected is cleared and before Disconnected
-        ' is raised.
-        If status <> StatusCode.OK Then
-            Throw New Exception("Unable to close.")
+        If _Handle <> 0 Then
+            Dim status As StatusCode = FT_Close(_Handle)
+            ' If the close fails, this throws before _IsConnected is cleared and before Disconnected
+            ' is raised.
+            If status <> StatusCode.OK Then
+                Throw New Exception("Unable to close.")
+            End If
+            _Handle = 0
         End If
 
         _IsConnected = False
@@ -396,6 +399,7 @@ Public Class FTD2XX
             RaiseEvent Unplug(Me, New EventArgs)
             RaiseEvent ErrorMessage(Me, New FTD2XXErrorMessageEventArgs(ErrorLevel.Information, "AutoDisconnecting"))
             Dim status As StatusCode = FT_Close(_Handle)
+            _Handle = 0
             If status <> StatusCode.OK Then
                 RaiseEvent ErrorMessage(Me, New FTD2XXErrorMessageEventArgs(ErrorLevel.Information, "Unable to close."))
             End If
@@ -406,7 +410,9 @@ Public Class FTD2XX
     End Sub
     Private Delegate Sub UnPlugCallBack()
     Private Sub OnUnplug()
-        RaiseEvent Unplug(Me, New EventArgs)
+        If _Handle <> 0 Then
+            RaiseEvent Unplug(Me, New EventArgs)
+        End If
     End Sub
 
     Public Property ControllerMode() As KDJ500.KDJControllerModeType
@@ -453,7 +459,9 @@ Public Class FTD2XX
             ' character back into one byte, and Asc in ThreadProc reverses the mapping on receive.
             str &= Chr(message(i))
         Next
-        _MessageToSend.Enqueue(str)
+        SyncLock _MessageToSend
+            _MessageToSend.Enqueue(str)
+        End SyncLock
         Return True
     End Function
     Public Property WriteTimeOut() As Integer
@@ -547,7 +555,11 @@ Public Class FTD2XX
                     While _MessageToSend.Count > 0
                         ' Dequeue runs before the write, so a message whose write fails is gone
                         ' and is not retried.
-                        status = FT_Write_String(_Handle, _MessageToSend.Dequeue, 8, lpdwBytesWritten)
+                        Dim msg As String
+                        SyncLock _MessageToSend
+                            msg = _MessageToSend.Dequeue
+                        End SyncLock
+                        status = FT_Write_String(_Handle, msg, 8, lpdwBytesWritten)
                         If status = StatusCode.OK Then
                             If lpdwBytesWritten = 8 Then
                                 If IO_Error > 0 Then
@@ -564,6 +576,7 @@ Public Class FTD2XX
                                     _ErrorMessageCallBack.Invoke(ErrorLevel.Error, "Too many I/O error (100) On Sending Data (MsgToSend.Length<>byteWritten)!")
                                     _ErrorMessageCallBack.Invoke(ErrorLevel.Information, "KDJ is unplug?")
                                     _UnPlugCallBack.Invoke()
+                                    Return
                                 End If
                             End If
                         Else
@@ -587,7 +600,7 @@ Public Class FTD2XX
                                     _ErrorMessageCallBack.Invoke(ErrorLevel.Error, "Too many I/O error (100) On Sending Data (Statut: " & status.ToString("g") & "!)")
                                     _ErrorMessageCallBack.Invoke(ErrorLevel.Information, "KDJ is unplug?")
                                     _UnPlugCallBack.Invoke()
-                                    Exit While
+                                    Return
                                 Else
                                     Exit While
                                 End If
@@ -603,12 +616,16 @@ Public Class FTD2XX
     End Class
 
     ''' <summary>
-    ''' Only the worker thread is stopped here, and without a Join. disposedValue is set even when
+    ''' A handle still open is closed through Disconnect; otherwise only the worker thread is
+    ''' stopped here, and without a Join. disposedValue is set even when
     ''' disposing is False, so later calls do nothing.
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                If _Handle <> 0 Then
+                    Disconnect()
+                End If
                 If _thread IsNot Nothing Then
                     If _thread.IsAlive Then
                         _thread.Abort()

@@ -725,7 +725,7 @@ Namespace TelveFen
                         Me.SetCompChannel(Me._Btn_Cue_Play(Deck), Deck)
 
 
-                        Me._Btn_Cue_Set(Deck) = CreateComposant(Composant.ComposantType.button, "Btn_Cue_Set_A" & Deck.ToString, 15)
+                        Me._Btn_Cue_Set(Deck) = CreateComposant(Composant.ComposantType.button, "Btn_Cue_Set_" & Deck.ToString, 15)
                         .Add(Me._Btn_Cue_Set(Deck))
                         Select Case MyDeck
                             Case DecksPair.AC

@@ -75,7 +75,7 @@ Module CommandLine
                 Console.WriteLine("No Controller found!")
                 Console.Write("Connect your controller and Press 'Enter' or 'Q' to Quit:")
                 Dim myRead As String = Console.ReadLine
-                If myRead.ToLower = "q" Then
+                If myRead Is Nothing OrElse myRead.ToLower = "q" Then
                     OnCancelKeyPress(Nothing, Nothing)
                     Exit Sub
                 End If
@@ -180,7 +180,7 @@ Module CommandLine
                                 Console.WriteLine("No Controller found!")
                                 Console.Write("Connect your controller and Press 'Enter' or 'Q' to Quit:")
                                 Dim myRead As String = Console.ReadLine
-                                If myRead.ToLower = "q" Then
+                                If myRead Is Nothing OrElse myRead.ToLower = "q" Then
                                     OnCancelKeyPress(Nothing, Nothing)
                                     Exit Sub
                                 End If
@@ -622,11 +622,13 @@ Module CommandLine
 
         ' A null controller gives an unprefixed message. Messages from controllers other than the
         ' current one are dropped.
-        If Cont Is Nothing Then
-            _msgQueue.Enqueue(New DateAndMessage(msg))
-        ElseIf Cont.Name = _CurrentContName Then
-            _msgQueue.Enqueue(New DateAndMessage(Cont.Name & ": " & msg))
-        End If
+        SyncLock _msgQueue
+            If Cont Is Nothing Then
+                _msgQueue.Enqueue(New DateAndMessage(msg))
+            ElseIf Cont.Name = _CurrentContName Then
+                _msgQueue.Enqueue(New DateAndMessage(Cont.Name & ": " & msg))
+            End If
+        End SyncLock
 
     End Sub
 
@@ -643,29 +645,39 @@ Module CommandLine
     Private Sub AddContMsg(ByVal Cont As Controller, ByVal msg As String)
         ' Only the controller chosen at the prompt is reported.
         If Cont.Name = _CurrentContName Then
-            _msgQueue.Enqueue(New DateAndMessage(Cont.Name & ": " & msg))
+            SyncLock _msgQueue
+                _msgQueue.Enqueue(New DateAndMessage(Cont.Name & ": " & msg))
+            End SyncLock
         End If
     End Sub
     Private Sub AddMidiInMsg(ByVal msg As String)
-        _msgQueue.Enqueue(New DateAndMessage(msg))
+        SyncLock _msgQueue
+            _msgQueue.Enqueue(New DateAndMessage(msg))
+        End SyncLock
     End Sub
     Private Sub AddMidiOutMsg(ByVal msg As String)
-        _msgQueue.Enqueue(New DateAndMessage(msg))
+        SyncLock _msgQueue
+            _msgQueue.Enqueue(New DateAndMessage(msg))
+        End SyncLock
     End Sub
 
     Private Sub RefreshInfos(ByVal stateInfo As Object)
         ' Timer callbacks can overlap on pool threads. The static flag skips a tick while an
         ' earlier one is still writing.
-        Static state As Boolean = False
-        If state Then Exit Sub
-        state = True
+        Static state As Integer = 0
+        If Interlocked.Exchange(state, 1) = 1 Then Exit Sub
         If _msgQueue.Count > 0 Then
             ' Each tick drains everything queued so far.
-            While _msgQueue.Count >= 1
-                Console.WriteLine(_msgQueue.Dequeue.ToString)
+            While True
+                Dim myMsg As DateAndMessage
+                SyncLock _msgQueue
+                    If _msgQueue.Count < 1 Then Exit While
+                    myMsg = _msgQueue.Dequeue
+                End SyncLock
+                Console.WriteLine(myMsg.ToString)
             End While
         End If
-        state = False
+        Interlocked.Exchange(state, 0)
     End Sub
 #End Region
 

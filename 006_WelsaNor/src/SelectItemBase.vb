@@ -200,7 +200,7 @@ Refresh:
             End If
         End If
 
-        If strSelection.ToLower = "q" Then 'quit
+        If strSelection Is Nothing OrElse strSelection.ToLower = "q" Then 'quit
             ret.Error = SelectErrorType.Cancelled
             ret.itemBase = Nothing
             ret.Message = "Exit by User"
@@ -218,7 +218,12 @@ Refresh:
             End If
         ElseIf IsNumeric(strSelection) Then 'select
             ' CInt rounds fractional input, so "2.6" selects item 3.
-            Selection = CInt(strSelection)
+            Try
+                Selection = CInt(strSelection)
+            Catch ex As OverflowException
+                Console.WriteLine("Error!")
+                GoTo Refresh
+            End Try
 
             'selection is right?
             If _CanNoselect Then   '0 is ok

@@ -908,7 +908,7 @@ Public Class SelectCont
             Else
                 CBxMidiIn.Enabled = True
                 MidiInToolStripMenuItem.Enabled = True
-                If index = -1 Then
+                If index = -1 OrElse index >= CBxMidiIn.Items.Count Then
                     'c'est un rafraichissement
                     'on choisit le premier port par default
                     CBxMidiIn.SelectedIndex = 0
@@ -971,7 +971,7 @@ Public Class SelectCont
             Else
                 CBxMidiOut.Enabled = True
                 MidiOutToolStripMenuItem.Enabled = True
-                If index = -1 Then
+                If index = -1 OrElse index >= CBxMidiOut.Items.Count Then
                     'c'est un rafraichissement
                     'on choisit le premier port par default
                     CBxMidiOut.SelectedIndex = 0
@@ -1276,13 +1276,10 @@ Public Class SelectCont
                             If ctrl IsNot Nothing Then
                                 If My.Settings.CurrentController_Presets_PresetSelected_Name.Length > 0 Then
                                     If ctrl.Presets.Contains(My.Settings.CurrentController_Presets_PresetSelected_Name) = True Then
-                                        ' The saved preset replaces the current one only when a
-                                        ' preset is already selected and its name differs.
-                                        If ctrl.Presets.PresetSelected Is Nothing = False Then
-                                            'le preset par default est choisi
-                                            If ctrl.Presets.PresetSelected.Name <> My.Settings.CurrentController_Presets_PresetSelected_Name Then
-                                                ctrl.Presets.PresetSelected = ctrl.Presets.Item(My.Settings.CurrentController_Presets_PresetSelected_Name)
-                                            End If
+                                        ' The saved preset replaces the current one when no
+                                        ' preset is selected or its name differs.
+                                        If ctrl.Presets.PresetSelected Is Nothing OrElse ctrl.Presets.PresetSelected.Name <> My.Settings.CurrentController_Presets_PresetSelected_Name Then
+                                            ctrl.Presets.PresetSelected = ctrl.Presets.Item(My.Settings.CurrentController_Presets_PresetSelected_Name)
                                         End If
 
                                         ' Startup reconnects only when a saved preset name exists

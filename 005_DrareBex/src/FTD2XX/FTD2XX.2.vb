@@ -946,7 +946,7 @@ Namespace FTD2XX
                                                 _ErrorMessageCallBack(ErrorLevel.Error, "Too many I/O error (100) On Sending Data (MsgToSend.Length<>byteWritten)!", Nothing)
                                                 _ErrorMessageCallBack(ErrorLevel.Information, "KDJ is unplug?", Nothing)
                                                 _UnPlugCallBack()
-                                                RetryCount = MaxRetryCount
+                                                Exit Do
                                             Else
                                                 RetryCount = RetryCount + 1
                                             End If
@@ -972,7 +972,7 @@ Namespace FTD2XX
                                                 _ErrorMessageCallBack(ErrorLevel.Error, "Too many I/O error (100) On Sending Data (Status: " & retval.ToString("g") & "!)", Nothing)
                                                 _ErrorMessageCallBack(ErrorLevel.Information, "KDJ is unplug?", Nothing)
                                                 _UnPlugCallBack()
-                                                RetryCount = MaxRetryCount
+                                                Exit Do
                                             Else
                                                 RetryCount = RetryCount + 1
                                             End If

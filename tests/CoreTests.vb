@@ -2,6 +2,7 @@ Imports System.Threading
 Imports System.Xml
 Imports Xunit
 Imports TelveFenNET_DLL
+Imports TelveFenNET_DLL.Actionners
 Imports TelveFenNET_DLL.Actionners.Midi
 Imports TelveFenNET_DLL.Actionners.Composants
 Imports TelveFenNET_DLL.Controllers
@@ -52,6 +53,48 @@ Public Class CoreTests
         Assert.True(led.IsOn)
         led.SendMidiNoteIn(New MidiNote(Channel.Chan1, Func.NoteOn, &H2C, 0))
         Assert.False(led.IsOn)
+
+        ' A note in compared on its velocity, as the TraktorPro loop-length LEDs are.
+        led.NotesIn.Clear()
+        led.NotesIn.Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
+        led.SendMidiNoteIn(New MidiNote(Channel.Chan1, Func.NoteOn, 9, 127))
+        Assert.True(led.IsOn)
+    End Sub
+
+    <Fact>
+    Public Sub StartIsSentAgainWhenDisabled()
+        Dim btn As New Button("play", &H2C)
+        btn.NotesOut.Add(New NoteEvent(Composant.EventType.Start, NoteEvent.NoteFuncType.NoteOn, Channel.Chan1, 5, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+        btn.SetStart()
+        btn.SendStateOnDisabled = Composant.SendStateType.Start
+        Dim events As New List(Of Composant.EventType)
+        AddHandler btn.Change, Sub(s, e) events.Add(e.Event)
+        btn.Enabled = False
+        Assert.Contains(Composant.EventType.Start, events)
+    End Sub
+
+    <Fact>
+    Public Sub GroupSelectsItsSetsWithinTheirCount()
+        Dim grp As New Group("deck")
+        For Each name As String In {"A", "B", "C"}
+            grp.LinkedComposants.Add(name, NameAndComposant.SelectType.OnMax, Nothing)
+        Next
+        Dim btn As New Button("shift", 3)
+        Dim root As New ComposantCollection("R")
+        root.Add(btn)
+        root.Add(grp)
+        Dim direct As New ActionAndComposant("direct", ActionAndComposant.ActionType.Direct, NameAndComposant.SelectType.OnMax, btn)
+        direct.DirectValue = 10
+        grp.LinkedActionComposants.Add(direct)
+        btn.SetMax()
+        Assert.Equal(CByte(3), grp.Value)
+        Assert.Equal("C", grp.ActiveComposants.Name)
+
+        grp.LinkedComposants.Remove("A")
+        Assert.Equal(CByte(2), grp.Value)
+        grp.LinkedComposants.Remove("C")
+        Assert.Equal(CByte(0), grp.Value)
+        Assert.Null(grp.ActiveComposants)
     End Sub
 
     <Fact>
@@ -62,6 +105,8 @@ Public Class CoreTests
         timer.StopOnMode = ExtTimer.StopOnType.Disabled
         timer.TimerEvents.Add(New ExtTimerEvent(Composant.EventType.Max, 20))
         timer.TimerEvents.Add(New ExtTimerEvent(Composant.EventType.Min, 20))
+        ' A copy of a timer never started repeats as its source does.
+        timer = CType(timer.Clone(), ExtTimer)
         Dim count As Integer = 0
         AddHandler timer.Change, Sub(s, e) Interlocked.Increment(count)
         timer.Enabled = False
@@ -92,6 +137,33 @@ Public Class CoreTests
         Dim xml As String = doc.OuterXml
         Assert.Contains("button_play", xml)
         Assert.Contains("pot_volume", xml)
+    End Sub
+
+    Private Class Deck
+        Inherits Controller
+        Public Sub New(ByVal name As String, ByVal id As String)
+            MyBase.New("TestPlugin", name, id)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub CollectionsReplaceAnItemInItsPlaceAndRemoveOnlyTheirOwn()
+        Dim detected As New DetectedControllerCollection()
+        detected.Add(New DetectedController("TestPlugin", "A", "1", Controller.StateType.Disconnected, True))
+        detected.Add(New DetectedController("TestPlugin", "B", "2", Controller.StateType.Disconnected, True))
+        detected("TestPlugin", "1") = New DetectedController("TestPlugin", "A2", "1", Controller.StateType.Disconnected, True)
+        Assert.Equal("A2", detected(0).Name)
+
+        Using conts As New ControllerCollection("Controllers")
+            conts.Add(New Deck("A", "1"))
+            conts.Add(New Deck("B", "2"))
+            conts("TestPlugin", "A", "1") = New Deck("A2", "1")
+            Assert.Equal("A2", conts(0).Name)
+        End Using
+
+        Dim comps As New ComposantCollection("RealComposants")
+        comps.Add(New Button("button_play", &H2C))
+        Assert.False(comps.Remove(New Button("button_cue", &H2D)))
     End Sub
 
 End Class

@@ -24,7 +24,10 @@ Public Class HIDEasyTests
     <Fact>
     Public Sub ItemsAreBuiltFromTheCapabilities()
         Dim Dir As String = Nothing
+        Dim Node As HIDLinkCollectionNode
         Using Device = NewDevice("caps", HIDDevice.ReadMethodType.NoRead, Dir)
+            Node = Device.LinkCollectionNode(1)
+            Assert.Equal(1US, Node.Index)
             Dim Inputs = Device.InputItems.ToList()
             Assert.Equal({0, 1, 2, 3, 4}, Inputs.Select(Function(i) CInt(i.DataIndex)))
             Assert.Equal({"9:1", "9:2", "9:3", "9:4", "1:30"}, Inputs.Select(Function(i) i.UsagePage.ToString("X") & ":" & i.Usage.ToString("X")))
@@ -39,6 +42,8 @@ Public Class HIDEasyTests
             Assert.Equal(3, Outputs.Count)
             Assert.True(Outputs.All(Function(i) i.IsRadioButton AndAlso i.RadioButtonGroup = Outputs(0).RadioButtonGroup))
         End Using
+        ' A node kept after its device is closed belongs to no collection any more.
+        Assert.Equal(0US, Node.Index)
     End Sub
 
     <Fact>

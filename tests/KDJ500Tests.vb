@@ -28,8 +28,8 @@ Public Class KDJ500Tests
         File.Delete(Path.Combine(_dir, "out"))
         File.WriteAllText(Path.Combine(_dir, "in"), "")
         Environment.SetEnvironmentVariable("FTD2XX_STUB_DIR", _dir)
-        ' ControllerPluginCollection.Add opens the plug-in by file name from the current folder.
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        ' The plug-in is opened from the program's folder, whatever the current folder is.
+        Environment.CurrentDirectory = Path.GetTempPath()
         _conts = New ControllerCollection("Controllers")
         AddHandler _conts.ContMidiNoteToOut, Sub(s, e)
                                                  SyncLock _notes
@@ -112,6 +112,9 @@ Public Class KDJ500Tests
         For Each frame In {"32 01", "31 00", "11 00", "17 00", "13 00", "15 00", "67 04 0F A0 00 40 01", "66 00", "49 00", "47 0C"}
             WaitFor(Function() OutLines().Any(Function(l) l.StartsWith(frame)))
         Next
+        ' A product name that fills the frame up to its CRC.
+        Feed("10 4B 44 4A 35 30 30")
+        WaitFor(Function() _messages.Contains("KDJ_Firmware_Product: KDJ500"))
     End Sub
 
     ''' <summary>
@@ -126,6 +129,18 @@ Public Class KDJ500Tests
     Public Sub Device_input_comes_out_as_the_preset_note(ByVal frame As String, ByVal expected As String)
         Connected()
         Assert.Equal({expected}, NotesOut(frame))
+    End Sub
+
+    ''' <summary>The Advanced Options panel, once its selection is cleared, lets the controller go.</summary>
+    <Fact>
+    Public Sub Device_input_goes_on_after_the_options_panel_is_cleared()
+        Dim cont = Connected()
+        Dim panel As Object = Activator.CreateInstance(GetType(TelveFenNET.UC_Composant))
+        panel.ItemBase = cont
+        panel.ItemBase = Nothing
+        Assert.Equal({"NoteOn Chan1 16 127"}, NotesOut("51 03 00 00 00 00 00"))
+        Assert.DoesNotContain("Warning-> Error on Processing FTD2XX Message", _messages)
+        panel.Dispose()
     End Sub
 
     <Fact>

@@ -44,7 +44,7 @@ Public Class WelsaNorSelectItemBaseTests
     Public Sub NumberOutOfRangeIsAskedAgain()
         Dim sel As New SelectItemBase(Ports())
         Dim printed As String = Nothing
-        Dim r As SelectedItemBase = Run(sel, "4" & vbLf & "3" & vbLf, printed)
+        Dim r As SelectedItemBase = Run(sel, "99999999999" & vbLf & "4" & vbLf & "3" & vbLf, printed)
         Assert.Contains("Error!", printed)
         Assert.Equal(SelectErrorType.None, r.Error)
         Assert.Equal("C", r.itemBase.Name)
@@ -68,6 +68,8 @@ Public Class WelsaNorSelectItemBaseTests
         Dim r As SelectedItemBase = Run(sel, "q" & vbLf, printed)
         Assert.Equal(SelectErrorType.Cancelled, r.Error)
         Assert.Null(r.itemBase)
+        ' The end of the input, with no default, quits too.
+        Assert.Equal(SelectErrorType.Cancelled, Run(New SelectItemBase(Ports()), "", printed).Error)
     End Sub
 End Class
 

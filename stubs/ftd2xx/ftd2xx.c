@@ -1,7 +1,7 @@
 /*
  * Stand-in for FTD2XX.dll, the FTDI D2XX driver, with one KDJ500 attached (Mono maps the
- * DllImport "FTD2XX.dll" of 005_DrareBex/src/FTD2XX/FTD2XX.2.vb to this libFTD2XX.so).
- * Only the entry points that FTD2XX.2.vb calls are here, with the argument types it declares.
+ * DllImport "FTD2XX.dll" of 005_DrareBex/src/FTD2XX/FTD2XX.vb to this libFTD2XX.so).
+ * Only the entry points that FTD2XX.vb calls are here, with the argument types it declares.
  *
  * The device lives in the folder $FTD2XX_STUB_DIR (default /tmp/ftd2xx):
  *   out        every buffer the host writes (FT_Write) is appended as one line of hex bytes,
@@ -190,7 +190,7 @@ int FT_GetDeviceInfo(void *handle, int32_t *type, int32_t *id, char *serial, cha
     if (r != FT_OK)
         return r;
     *type = 5;                         /* FT_DEVICE_232R */
-    *id = (0x0403 << 16) | 0xDB18;     /* KDJ_Vid, KDJ_Pid of FTD2XX.2.vb */
+    *id = (0x0403 << 16) | 0xDB18;     /* KDJ_Vid, KDJ_Pid of FTD2XX.vb */
     strcpy(serial, env_or("FTD2XX_STUB_SERIAL", "KDJ00001"));
     strcpy(description, env_or("FTD2XX_STUB_DESCRIPTION", "KDJ500"));
     return FT_OK;

@@ -989,7 +989,7 @@ Public Class ItemBase
 
     End Sub
 
-    Private Sub OnParent_ParentAndPathChanged2(ByVal sender As Object, ByVal e As ItemBaseParentAndPathChangedEventArgs) Handles _Parent.ParentAndPathChanged
+    Private Sub OnParent_ParentAndPathChanged_ReRegister(ByVal sender As Object, ByVal e As ItemBaseParentAndPathChangedEventArgs) Handles _Parent.ParentAndPathChanged
 
         _OldRootItemBaseForItem.RemoveItem(_OldPathForItem)
         _RootItemBase.AddItem(Me)

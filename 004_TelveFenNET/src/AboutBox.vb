@@ -34,7 +34,7 @@ Public NotInheritable Partial Class AboutBox
         Dim sAppTitle As String ' Titre de l'appli
         Dim sDescription As String ' Description
         Dim sVersion As String
-        Dim sPlÖugins As List(Of System.Reflection.Assembly)
+        Dim sAssemblies As List(Of System.Reflection.Assembly)
         '--
         ' Titre applicatif et fenètre
         '--
@@ -108,13 +108,13 @@ Public NotInheritable Partial Class AboutBox
         '--
         ' Assemblies
         '--
-        sPlÖugins = New List(Of System.Reflection.Assembly)
+        sAssemblies = New List(Of System.Reflection.Assembly)
         ' Copied once so the count and the listed names come from the same snapshot.
-        sPlÖugins.AddRange(My.Application.Info.LoadedAssemblies)
-        sDescription = sDescription & "Assemblies loaded [" & sPlÖugins.Count.ToString & "]"
+        sAssemblies.AddRange(My.Application.Info.LoadedAssemblies)
+        sDescription = sDescription & "Assemblies loaded [" & sAssemblies.Count.ToString & "]"
         sDescription = sDescription & vbCrLf
-        For Each aasm As System.Reflection.Assembly In sPlÖugins
-            sDescription = sDescription & vbTab & aasm.GetName.Name
+        For Each asm As System.Reflection.Assembly In sAssemblies
+            sDescription = sDescription & vbTab & asm.GetName.Name
             sDescription = sDescription & vbCrLf
         Next
 

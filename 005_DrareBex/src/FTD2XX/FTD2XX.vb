@@ -317,7 +317,7 @@ Namespace FTD2XX
           CharSet:=CharSet.Ansi, _
           ExactSpelling:=True, _
           EntryPoint:="FT_Read")> _
-        Private Shared Function FT_Read_String( _
+        Private Shared Function FT_Read( _
                  ByVal lngHandle As IntPtr, _
             <Out()> ByVal lpvBuffer As Byte(), _
                  ByVal lngBufferSize As Integer, _
@@ -330,7 +330,7 @@ Namespace FTD2XX
           CharSet:=CharSet.Ansi, _
           ExactSpelling:=True, _
           EntryPoint:="FT_Write")> _
-        Private Shared Function FT_Write_String( _
+        Private Shared Function FT_Write( _
                  ByVal lngHandle As IntPtr, _
             <[In]()> ByVal lpvBuffer As Byte(), _
                  ByVal lngBufferSize As Integer, _
@@ -631,8 +631,7 @@ Namespace FTD2XX
         Private Sub PurgeDevice()
             Dim retval As StatusCode
 
-            ' 3 = PURGE_RX Or PURGE_TX (1 + 2), clearing both driver buffers.
-            retval = FT_Purge(_Handle, 3) 'Purge receive And transmit buffers
+            retval = FT_Purge(_Handle, PurgeCommands.PURGE_RX Or PurgeCommands.PURGE_TX) 'Purge receive And transmit buffers
             If Not retval = StatusCode.OK Then
                 Throw New FTD2XXException("Failed to purge buffers (Status=" & retval.ToString("g") & ").")
             End If
@@ -693,7 +692,7 @@ Namespace FTD2XX
             Dim bytesWritten As Integer = 0
             Dim retval As StatusCode = StatusCode.OK
 
-            retval = FT_Write_String(_Handle, Msg, Msg.Length, bytesWritten)
+            retval = FT_Write(_Handle, Msg, Msg.Length, bytesWritten)
 
             If retval = StatusCode.OK Then
                 If bytesWritten = Msg.Length Then
@@ -728,7 +727,7 @@ Namespace FTD2XX
             retval = FT_GetQueueStatus(_Handle, ShortByteReceived)
             If retval = StatusCode.OK Then
                 If Not ShortByteReceived = 0 Then
-                    retval = FT_Read_String(_Handle, ByteMsg, 4 * 2, bytesReturned)
+                    retval = FT_Read(_Handle, ByteMsg, 4 * 2, bytesReturned)
 
                     If retval = StatusCode.OK Then
                         If bytesReturned = 4 * 2 Then
@@ -834,7 +833,7 @@ Namespace FTD2XX
                         ' queue be drained on this pass.
                         If retval = StatusCode.OK Then
                             If Not ShortByteReceived = 0 Then
-                                retval = FT_Read_String(_Handle, ByteMsg, 4 * 2, bytesReturned)
+                                retval = FT_Read(_Handle, ByteMsg, 4 * 2, bytesReturned)
                                 If retval = StatusCode.OK Then
                                     If ErrorIOCount > 0 Then
                                         ErrorIOCount = 0
@@ -924,7 +923,7 @@ Namespace FTD2XX
                                     If _Stop Then Exit While
                                     If RetryCount > 1 Then _ErrorMessageCallBack(ErrorLevel.Information, "Write RetryCount=" & RetryCount.ToString & "/" & MaxRetryCount.ToString, Nothing)
 
-                                    retval = FT_Write_String(_Handle, bufls, 4 * 2, ByteWritten)
+                                    retval = FT_Write(_Handle, bufls, 4 * 2, ByteWritten)
 
                                     If retval = StatusCode.OK Then
                                         If ByteWritten = 4 * 2 Then

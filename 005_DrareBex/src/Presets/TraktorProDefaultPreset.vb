@@ -545,27 +545,27 @@ Namespace Presets
                 ' only in blinking. BeatJump has no blink timer, LoopMode is set to its maximum at
                 ' INIT, LoopIn blinks slowly and LoopOut blinks quickly.
                 For i As Integer = 1 To 4
-                    Dim _oof As Led = Nothing
+                    Dim modeLed As Led = Nothing
                     Select Case i
                         Case 1
                             _Led_BeatJumpMode(Deck) = CType(CreateComposant(GetType(Led), "Led_BeatJumpMode_" & Deck.ToString("g"), 0, 0, 0), Led)
-                            _oof = _Led_BeatJumpMode(Deck)
+                            modeLed = _Led_BeatJumpMode(Deck)
                             ' BeatJump has its blink timer cleared, so it does not blink.
-                            _oof.TimerToBlinkOnOff.CompPath = Nothing
+                            modeLed.TimerToBlinkOnOff.CompPath = Nothing
                         Case 2
                             _Led_LoopMode(Deck) = CType(CreateComposant(GetType(Led), "Led_LoopMode_" & Deck.ToString("g"), 0, 0, 0), Led)
-                            _oof = _Led_LoopMode(Deck)
-                            _oof.SetMax(Composant.SendStateType.None)
+                            modeLed = _Led_LoopMode(Deck)
+                            modeLed.SetMax(Composant.SendStateType.None)
                         Case 3
                             _Led_LoopInMode(Deck) = CType(CreateComposant(GetType(Led), "Led_LoopInMode_" & Deck.ToString("g"), 0, 0, 0), Led)
-                            _oof = _Led_LoopInMode(Deck)
-                            _oof.TimerToBlinkOnOff.CompPath = _RealComposants.Item("SynchroSlowBlink").Path
+                            modeLed = _Led_LoopInMode(Deck)
+                            modeLed.TimerToBlinkOnOff.CompPath = _RealComposants.Item("SynchroSlowBlink").Path
                         Case 4
                             _Led_LoopOutMode(Deck) = CType(CreateComposant(GetType(Led), "Led_LoopOutMode_" & Deck.ToString("g"), 0, 0, 0), Led)
-                            _oof = _Led_LoopOutMode(Deck)
-                            _oof.TimerToBlinkOnOff.CompPath = _RealComposants.Item("SynchroQuickBlink").Path
+                            modeLed = _Led_LoopOutMode(Deck)
+                            modeLed.TimerToBlinkOnOff.CompPath = _RealComposants.Item("SynchroQuickBlink").Path
                     End Select
-                    With _oof
+                    With modeLed
                         .NotesIn.Clear()
                         With .NotesOut
 
@@ -574,15 +574,15 @@ Namespace Presets
                     ' The list key is the LED name without its first four characters, e.g.
                     ' "Led_LoopMode_C" gives "LoopMode_C". This relies on every name here starting
                     ' with the four-character "Led_" prefix.
-                    .LinkedComposants.Add(_oof.Name.Remove(0, 4), NameAndComposant.SelectType.OnMax, Nothing)
-                    .Item(_oof.Name.Remove(0, 4)).Add(_oof)
+                    .LinkedComposants.Add(modeLed.Name.Remove(0, 4), NameAndComposant.SelectType.OnMax, Nothing)
+                    .Item(modeLed.Name.Remove(0, 4)).Add(modeLed)
                     Select Case Deck
                         Case Decks.A, Decks.C
-                            _oof.LinkedComposant.CompPath = _RealComposants(KDJ500.KDJLedType.led_two_A.ToString("g")).Path
+                            modeLed.LinkedComposant.CompPath = _RealComposants(KDJ500.KDJLedType.led_two_A.ToString("g")).Path
                         Case Decks.B, Decks.D
-                            _oof.LinkedComposant.CompPath = _RealComposants(KDJ500.KDJLedType.led_two_B.ToString("g")).Path
+                            modeLed.LinkedComposant.CompPath = _RealComposants(KDJ500.KDJLedType.led_two_B.ToString("g")).Path
                     End Select
-                    SetCompChannel(_oof, Deck)
+                    SetCompChannel(modeLed, Deck)
                 Next i
             End With
             SetCompChannel(_Grp_Led_CueLoop(Deck), Deck)

@@ -614,13 +614,11 @@ Public Class ItemBase
         ' Parent is skipped.
         For Each minfo As System.Reflection.PropertyInfo In Me.GetType.GetProperties
 
-            Dim ptmp As System.Reflection.PropertyInfo = minfo
-
             If (minfo.Name.Equals("Parent")) Then
 
             ElseIf (minfo.Name.Equals(newName)) Then
 
-                Dim allTypes As List(Of System.Type) = Helper.GetAllType(ptmp.PropertyType)
+                Dim allTypes As List(Of System.Type) = Helper.GetAllType(minfo.PropertyType)
 
                 For Each tmpType As System.Type In allTypes
 
@@ -633,8 +631,6 @@ Public Class ItemBase
                 Next
 
             End If
-
-            ptmp = Nothing
 
         Next
 

@@ -150,7 +150,7 @@ Partial Public Class HIDDevice
                 str &= "Handle (ptr): [Nothing], "
             Else
                 ' The raw value is used only for display and is not kept.
-                str &= "Handle (ptr): 0x" & CType(Handle.DangerousGetHandle(), IntPtr).ToString("X8") & ", "
+                str &= "Handle (ptr): 0x" & Handle.DangerousGetHandle().ToString("X8") & ", "
             End If
             ' X8 pads to at least eight digits, so a 64-bit pointer may show up to sixteen.
             str &= "Preparsed Data (ptr): 0x" & PreparsedData.ToInt64.ToString("X8") & ", " & _
@@ -562,10 +562,10 @@ Partial Public Class HIDDevice
         sharemode = NativeMethods.FILE_SHARE_MODE.None
 
         With security_attributes
-            .lpSecurityDescriptor = CType(IntPtr.Zero, IntPtr)
+            .lpSecurityDescriptor = IntPtr.Zero
             ' A nonzero bInheritHandle makes the handle inheritable by child processes.
             .bInheritHandle = (-1)
-            .nLength = CType(Marshal.SizeOf(security_attributes), Integer)
+            .nLength = Marshal.SizeOf(security_attributes)
         End With
 
         'Set Access 
@@ -654,8 +654,7 @@ Partial Public Class HIDDevice
         ' handle.
         Dim BufferSize As Integer = Math.Max(Capabilities.FeatureReportByteLength, Math.Max(Capabilities.InputReportByteLength, Capabilities.OutputReportByteLength))
         'Open a stream. 
-        Dim _return As FileStream = New FileStream(HaRWS.Handle, UsedAccess, BufferSize, True)
-        Return _return
+        Return New FileStream(HaRWS.Handle, UsedAccess, BufferSize, True)
     End Function
 
     Private Shared Function GetSystemFileShareMode(ByVal ShareMethod As ShareMethodType) As NativeMethods.FILE_SHARE_MODE
@@ -1505,7 +1504,7 @@ Partial Public Class HIDDevice
             If result Then
                 ' The first LANGID is used directly as a culture identifier. For example,
                 ' 0x0409 gives CultureInfo(1033).
-                Dim CultureId As Short = CType(Marshal.ReadInt16(buffer), Short)
+                Dim CultureId As Short = Marshal.ReadInt16(buffer)
                 'making this a bit more defensive
                 'in case CultureInfo doesn't know this id
                 Try

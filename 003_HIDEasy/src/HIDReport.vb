@@ -513,7 +513,7 @@ Imports System.Collections.Generic
         If (DataIndexAndValueNotSetInReport.Count > 0) Then
             sb.AppendFormat("Error: ({0} item(s), ", DataIndexAndValueNotSetInReport.Count)
             For Each kvp As KeyValuePair(Of UInt16, HIDClass.HID_ERROR_CODE) In DataIndexAndValueNotSetInReport
-                sb.AppendFormat("[{0},{1}] ", kvp.Key, CStr(kvp.Value.ToString("g")))
+                sb.AppendFormat("[{0},{1}] ", kvp.Key, kvp.Value.ToString("g"))
             Next
         End If
         sb.AppendFormat(" RawData: ({0} item(s), ", ReportData.Length)

@@ -255,17 +255,17 @@ Public Class UC_Composant
             Select Case e.Event
                 Case Composant.EventType.Up
                     ' Values are shown in hex, e.g. Value 64 with delta 2 gives "40 (+2)".
-                    _value = sender.Value.ToString("X") & " (+" & CType(e.DeltaValue, Int32).ToString("X") & ")"
+                    _value = sender.Value.ToString("X") & " (+" & e.DeltaValue.ToString("X") & ")"
                 Case Composant.EventType.Down
                     ' The delta is printed as its absolute value after a minus sign, e.g. Value 61
                     ' with delta -3 gives "3D (-3)".
-                    _value = sender.Value.ToString("X") & " (-" & Math.Abs(CType(e.DeltaValue, Int32)).ToString("X") & ")"
+                    _value = sender.Value.ToString("X") & " (-" & Math.Abs(e.DeltaValue).ToString("X") & ")"
                 Case Composant.EventType.Change
 
                     If e.DeltaValue >= 0 Then
-                        _value = sender.Value.ToString("X") & " (+" & CType(e.DeltaValue, Int32).ToString("X") & ")"
+                        _value = sender.Value.ToString("X") & " (+" & e.DeltaValue.ToString("X") & ")"
                     Else
-                        _value = sender.Value.ToString("X") & " (-" & Math.Abs(CType(e.DeltaValue, Int32)).ToString("X") & ")"
+                        _value = sender.Value.ToString("X") & " (-" & Math.Abs(e.DeltaValue).ToString("X") & ")"
                     End If
             End Select
 

@@ -240,13 +240,9 @@ Public Class MidiNote
     ''' <remarks></remarks>
     Public Function GetDataToSend() As Integer
 
-        Dim IntToSend As Integer = 0
-
         ' Inverse of SetResult(Integer). Status &H90, key 60 and velocity 100 give 100 << 16 Or 60
         ' << 8 Or 144 = 6569104.
-        IntToSend = CType(_Data2, Integer) << 16 Or CType(_Data1, Integer) << 8 Or _Data0
-
-        Return IntToSend
+        Return CType(_Data2, Integer) << 16 Or CType(_Data1, Integer) << 8 Or _Data0
 
     End Function
 

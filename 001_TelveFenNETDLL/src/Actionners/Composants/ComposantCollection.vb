@@ -80,7 +80,7 @@ Namespace Actionners.Composants
 
                     If Me.Remove(e) Then
 
-                        DirectCast(e, ItemBaseCollection(Of ComposantCollection)).Dispose()
+                        e.Dispose()
 
                         e = Nothing
 
@@ -110,7 +110,7 @@ Namespace Actionners.Composants
 
                             If Me.Remove(item) Then
 
-                                DirectCast(item, ItemBaseCollection(Of ComposantCollection)).Dispose()
+                                item.Dispose()
 
                             End If
 

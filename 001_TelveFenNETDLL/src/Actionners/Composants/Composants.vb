@@ -1500,7 +1500,7 @@ Namespace Actionners.Composants
                 ' The target keeps an active child with the same name as its previous one, now
                 ' taken from the cloned children. Otherwise it has none.
                 If (Not (._ActiveComposants Is Nothing) AndAlso .Contains(._ActiveComposants.Name)) Then
-                    ._ActiveComposants = CType(.Item(._ActiveComposants.Name), ComposantCollection)
+                    ._ActiveComposants = .Item(._ActiveComposants.Name)
                 Else
                     ._ActiveComposants = Nothing
                 End If

@@ -220,7 +220,7 @@ Module CommandLine
                             ElseIf myCont.Presets.PresetSelected IsNot Nothing Then 'Situation photocopier (mettre à jour les nouveaux changements)
                                 _SelectItemBase.DefaultIndex = myCont.Presets.IndexOf(myCont.Presets.PresetSelected) + 1
                             Else
-                                If myCont.Presets.Count > 0 Then _SelectItemBase.DefaultIndex = 1 Else _SelectItemBase.DefaultIndex = -1
+                                If myCont.Presets.Count > 0 Then _SelectItemBase.DefaultIndex = 1 Else _SelectItemBase.DefaultIndex = SelectItemBase.NoDeFaultIndex
                             End If
                         End SyncLock
                         Dim result As SelectedItemBase = _SelectItemBase.Select

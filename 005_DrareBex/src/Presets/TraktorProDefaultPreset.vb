@@ -40,7 +40,7 @@ Namespace Presets
                     With .NotesOut
                         .Clear()
                         ' The only output event sends StatusOff when the output value is 0.
-                        .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                        .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                     End With
                     .ChangeValueOnDisabled = Composant.ChangeValueType.Min
                     .ChangeValueOnControllerConnection = Composant.ChangeValueType.Min
@@ -121,33 +121,33 @@ Namespace Presets
                 ' when the value equals its own off value (0 or 10, 0 or 12) or the pair's shared
                 ' value (7 for note 9, 6 for note 11). For that shared value the on rule
                 ' (different) also matches; the off rule is added after it.
-                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7)) 'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7)) 'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
             End With
             SetCompChannel(_Led_Loop_length_1(Deck), Deck)
 
             With _Led_Loop_length_2(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 10))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 10))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7))   'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 10))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 10))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 7))   'Traktor mode loop is not use anymore, TraktorP Pro does not accept this frequency (in debug mode)
             End With
             SetCompChannel(_Led_Loop_length_2(Deck), Deck)
 
             With _Led_Loop_length_3(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
             End With
             SetCompChannel(_Led_Loop_length_3(Deck), Deck)
 
             With _Led_Loop_length_4(Deck).NotesIn
                 .Clear()
-                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 12))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 12))
-                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
+                .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AIsDifferentFromB, NoteEvent.CompareSourceType.Value, 12))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 12))
+                .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 11, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 6))
             End With
             SetCompChannel(_Led_Loop_length_4(Deck), Deck)
 
@@ -170,7 +170,7 @@ Namespace Presets
                             .Clear()
                             ' Mode button i sends on note 31 + i, so buttons 1 to 4 use notes 32
                             ' to 35.
-                            .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 31 + i, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                            .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 31 + i, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                         End With
                     End With
                     SetCompChannel(_btn, Deck)
@@ -193,8 +193,8 @@ Namespace Presets
                     .Clear()
                     ' Both output events fire on note 36 with input value 0, one for StatusOff and
                     ' one for StatusOn. 36 is the next note after the loop mode notes 32 to 35.
-                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, 0, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
-                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 36, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
             End With
             SetCompChannel(_Btn_Loop_Active(Deck), Deck)
@@ -208,8 +208,8 @@ Namespace Presets
                     ' Pitch bend steps up by one when loop note 36 reads 63 and down by one when
                     ' it reads 65, capped by MaxSpeed 63. Note 36 is also used by the loop active
                     ' button, but there as a NoteStatus rather than a Loop note.
-                    .Add(New NoteEvent(Composant.EventType.Up, NoteEvent.NoteFuncType.ControlChange, 0, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 63))
-                    .Add(New NoteEvent(Composant.EventType.Down, NoteEvent.NoteFuncType.ControlChange, 0, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 65))
+                    .Add(New NoteEvent(Composant.EventType.Up, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 63))
+                    .Add(New NoteEvent(Composant.EventType.Down, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 36, NoteEvent.CompareSourceType.Value, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 65))
                     ' NotesOut was just cleared, so these loops only reach the two events added
                     ' above. Increments use SPEED2_INC and decrements SPEED1_DEC.
                     For Each _note As NoteEvent In .FindAll(Composant.EventType.Up)
@@ -233,7 +233,7 @@ Namespace Presets
                 .IsEndless = True
                 .NotesIn.Clear()
                 ' Mode changes come in on status note 79.
-                .NotesIn.Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 79, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                .NotesIn.Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 79, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 .NotesOut.Clear()
                 ' Chained mode allows one element on, while advanced mode allows a list of
                 ' elements on. These names must match the lookups below, where the advanced list
@@ -533,12 +533,12 @@ Namespace Presets
                     .Clear()
                     ' Input on status note 2 drives the group, and its output goes to loop note
                     ' 240.
-                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, 0, 2, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, 2, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
 
                 With .NotesOut
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, 0, 240, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 240, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.Value, 0))
                 End With
 
                 ' Four progress LEDs all link to the real led_two of the deck's side and differ
@@ -604,16 +604,16 @@ Namespace Presets
                     ' Forward LED is on for loop note 9 above 70 and off at 70 or below, so
                     ' exactly one rule matches any value. With backward's threshold of 110, a
                     ' value of 71 lights only forward, and 111 lights both.
-                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 70))
-                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 70))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 70))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 70))
                 End With
             End With
 
             With _Led_Loop_Move_Backward(Deck)
                 With .NotesIn
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 110))
-                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, 0, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 110))
+                    .Add(New NoteEvent(Composant.EventType.Max, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AGreaterThanB, NoteEvent.CompareSourceType.Value, 110))
+                    .Add(New NoteEvent(Composant.EventType.Min, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, 9, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.ALessOrEqualThanB, NoteEvent.CompareSourceType.Value, 110))
                 End With
             End With
             SetCompChannel(_Led_Loop_Move_Forward(Deck), Deck)

@@ -37,12 +37,12 @@ Namespace Presets
                 With .NotesOut
                     ' Clearing drops the inherited mappings, leaving only this one event.
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, CType(0, Midi.Channel), &H44, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, &H0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, &H44, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, &H0))
                 End With
                 With .NotesIn
                     ' Same replacement for incoming messages.
                     .Clear()
-                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, CType(0, Midi.Channel), &H44, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, &H0))
+                    .Add(New NoteEvent(Composant.EventType.Change, NoteEvent.NoteFuncType.ControlChange, Midi.Channel.Chan1, &H44, NoteEvent.CompareSourceType.MidiNoteVelocity, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, &H0))
                 End With
             End With
             ' Runs after both lists are rebuilt, so the deck channel is applied to the final

@@ -76,9 +76,9 @@ Namespace Actionners.Composants
             ' key.
             With _NotesOut
                 'to Min state
-                .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoteOff, 0, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMinValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoteOff, Midi.Channel.Chan1, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMinValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
                 'to Max state
-                .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoteOn, 0, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnMaxMin, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
             End With
 
             _StrComposantsOnMin = "OnReleased"

@@ -45,10 +45,10 @@ Namespace Actionners.Composants
             ' Start maps to NoteOff, and Stop, Up and Down map to NoteOn, each on the key given
             ' for it.
             With _NotesOut
-                .Add(New NoteEvent(EventType.Start, NoteEvent.NoteFuncType.NoteOff, 0, keyOnStartStop, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-                .Add(New NoteEvent(EventType.Stop, NoteEvent.NoteFuncType.NoteOn, 0, keyOnStartStop, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-                .Add(New NoteEvent(EventType.Up, NoteEvent.NoteFuncType.NoteOn, 0, keyOnUp, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-                .Add(New NoteEvent(EventType.Down, NoteEvent.NoteFuncType.NoteOn, 0, keyOnDown, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Start, NoteEvent.NoteFuncType.NoteOff, Midi.Channel.Chan1, keyOnStartStop, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Stop, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnStartStop, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Up, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnUp, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+                .Add(New NoteEvent(EventType.Down, NoteEvent.NoteFuncType.NoteOn, Midi.Channel.Chan1, keyOnDown, NoteEvent.CompareSourceType.MidiMaxValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
             End With
 
             ActiveComposants = Nothing

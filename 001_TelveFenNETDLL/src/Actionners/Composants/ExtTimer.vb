@@ -264,13 +264,13 @@ Partial Public Class ExtTimer
             .Clear()
             ' One output NoteEvent per timer action. Each compares the component value with the
             ' note velocity, and all start at zero.
-            .Add(New NoteEvent(EventType.Change, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Start, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Stop, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Up, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Down, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Min, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
-            .Add(New NoteEvent(EventType.Max, 0, 0, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Change, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Start, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Stop, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Up, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Down, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Min, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
+            .Add(New NoteEvent(EventType.Max, NoteEvent.NoteFuncType.NoMidiNote, Midi.Channel.Chan1, 0, NoteEvent.CompareSourceType.ComposantValue, NoteEvent.OperationType.AEqualB, NoteEvent.CompareSourceType.MidiNoteVelocity, 0))
         End With
         'Pas de valeurs (IHM)
         With _NotesIn

@@ -284,15 +284,11 @@ Public Class UC_Composant
         End If
         ' An empty value drops the colon, e.g. "Up: 40 (+2)" versus a bare
         ' event name, followed by the note text when there is one.
-        SyncLock _msgQueueContMsg
-            _msgQueueContMsg.Enqueue(New DateAndMessage(e.Event.ToString("g") & IIf(_value.Length = 0, "", ": " & _value).ToString & NoteValue))
-        End SyncLock
+        AddMessage(e.Event.ToString("g") & IIf(_value.Length = 0, "", ": " & _value).ToString & NoteValue)
     End Sub
 
     Private Sub AddComposantMidiInEvent(ByVal sender As Composant, ByVal e As TelveFenNET_DLL.Actionners.Composants.ComposantReceivedMidiNoteEventArgs)
-        SyncLock _msgQueueContMsg
-            _msgQueueContMsg.Enqueue(New DateAndMessage("ReceiveMidiIn: " & e.NewNote.ToString))
-        End SyncLock
+        AddMessage("ReceiveMidiIn: " & e.NewNote.ToString)
     End Sub
 
     Private Sub RefreshEventsList(ByVal stateInfo As Object)

@@ -71,6 +71,40 @@ Public Class CoreTests
         AddHandler btn.Change, Sub(s, e) events.Add(e.Event)
         btn.Enabled = False
         Assert.Contains(Composant.EventType.Start, events)
+
+        ' And when its parent is disabled.
+        Dim root As New ComposantCollection("R")
+        root.Add(btn)
+        btn.Enabled = True
+        events.Clear()
+        root.Enabled = False
+        Assert.Contains(Composant.EventType.Start, events)
+    End Sub
+
+    <Fact>
+    Public Sub ItemTreeKeepsItsChildrenInStepWithTheirParent()
+        Dim root As New ComposantCollection("R")
+        Dim btn As New Button("play", &H2C)
+        root.Add(btn)
+        root.Enabled = False
+
+        ' Taken out of its disabled parent, it comes back on, and so do its children, whose root
+        ' it now is.
+        root.Remove(btn)
+        Assert.True(btn.NotesOut.Enabled)
+        Assert.Same(btn, btn.NotesOut.RootItemBase)
+
+        root.Enabled = True
+        root.Add(btn)
+        btn.Name = "cue"
+        Assert.Same(btn.NotesOut, root.GetChildItemBase("\\R\cue\Notes Out"))
+        Assert.Contains("\\R\cue\Notes Out", btn.GetAllChildsItemBase().Keys)
+        ' A name a sibling has is refused, and the item keeps its name and its key.
+        Assert.ThrowsAny(Of Exception)(Sub() btn.NotesOut.Name = "Notes In")
+        Assert.Same(btn.NotesOut, root.GetChildItemBase(btn.NotesOut.Path))
+
+        btn.Enabled = False
+        Assert.False(CType(btn.Clone(), Button).Enabled)
     End Sub
 
     <Fact>

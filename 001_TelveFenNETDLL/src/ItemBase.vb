@@ -268,6 +268,10 @@ Public Class ItemBase
                     _Parent = Nothing
                     _Controller = TryCast(Me, Controllers.Controller)
                     _IsVirtual = False
+
+                    If RaiseEnabledChanged Then
+                        Me.SetEnabledChanged()
+                    End If
                 Else
 
                     Dim NewParent = value
@@ -557,7 +561,7 @@ Public Class ItemBase
 
     Public Overridable Function GetAllChildsItemBase() As SortedDictionary(Of String, ItemBase)
 
-        SyncLock Me._AllItemsLock
+        SyncLock _RootItemBase._AllItemsLock
 
             ' On a root this is the live registry, not a copy. Changing the tree while
             ' enumerating it throws.
@@ -569,7 +573,7 @@ Public Class ItemBase
 
                 Dim tmpSortedDict As New SortedDictionary(Of String, ItemBase)
 
-                For Each KeyValue As KeyValuePair(Of String, ItemBase) In _AllItems
+                For Each KeyValue As KeyValuePair(Of String, ItemBase) In _RootItemBase._AllItems
 
                     If (KeyValue.Key.StartsWith(Me.Path) And KeyValue.Key.StartsWith(Me.Path)) Then
 
@@ -652,8 +656,10 @@ Public Class ItemBase
                 Me._Name = newName
 
                 ' ItemBase_NameChanged re-keys the item in its root's registry. AddItem throws
-                ' if another item already has that path.
+                ' if another item already has that path, and the old name is put back.
                 RaiseEvent NameChanged(Me, New ItemBaseNameChangedEventArgs(newName, oldName))
+                ' The children take the new path through their _Parent handlers, as after a move.
+                RaiseEvent ParentAndPathChanged(Me, New ItemBaseParentAndPathChangedEventArgs(Me.Path, _Parent))
 
             End If
 
@@ -681,7 +687,7 @@ Public Class ItemBase
 
         If RaiseEvents Then
 
-            Dim e As New ItemBaseEnabledChangingEventArgs(_InternalEnabled)
+            Dim e As New ItemBaseEnabledChangingEventArgs(NewInternalState And NewParentState)
             RaiseEvent EnabledChanging(Me, e)
 
             If e.Cancel Then
@@ -833,7 +839,7 @@ Public Class ItemBase
             If (e.NewParent Is Nothing) Then
 
                 _ParentState = Controllers.Controller.StateType.Disconnected
-                _RootItemBase = Me
+                _RootItemBase = _Parent.RootItemBase
                 _SyncRootObject = _LockObject
             Else
 
@@ -970,16 +976,21 @@ Public Class ItemBase
     End Sub
 
     ''' <summary>
-    ''' Root and path under which this item is currently registered. The handlers below remove
-    ''' that key, add the current path to the current root, and record both.
+    ''' Root and path under which this item is currently registered. The handlers below move
+    ''' the item from that key to its current path in its current root, and record both.
     ''' </summary>
     Private _OldRootItemBaseForItem As ItemBase = Nothing
     Private _OldPathForItem As String = _RootPath
 
     Private Sub ItemBase_NameChanged(ByVal sender As Object, ByVal e As ItemBaseNameChangedEventArgs) Handles Me.NameChanged
 
+        Try
+            _RootItemBase.AddItem(Me)
+        Catch
+            _Name = e.OldName
+            Throw
+        End Try
         _OldRootItemBaseForItem.RemoveItem(_OldPathForItem)
-        _RootItemBase.AddItem(Me)
         _OldPathForItem = Me.Path
         _OldRootItemBaseForItem = _RootItemBase
 
@@ -1160,6 +1171,7 @@ Public Class ItemBase
                 ' fields are copied directly and raise no events.
                 .Name = Me._Name
                 ._InternalEnabled = Me._InternalEnabled
+                ._Enabled = ._InternalEnabled And ._ParentEnabled
                 .Description = Me._Description
             End With
 

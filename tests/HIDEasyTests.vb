@@ -84,6 +84,28 @@ Public Class HIDEasyTests
     End Sub
 
     <Fact>
+    Public Sub ItemsAreReplacedAndRemovedByTheirCollection()
+        Dim Dir As String = Nothing
+        Using Device = NewDevice("items", HIDDevice.ReadMethodType.NoRead, Dir), Other = NewDevice("items2", HIDDevice.ReadMethodType.NoRead, Dir)
+            Dim Outputs As HIDItemCollection = Device.OutputItems
+            Dim Pause As HIDItem = Other.OutputItems(1)
+            Outputs(0, 1) = Pause
+            Assert.Same(Pause, Outputs(1))
+            Assert.Throws(Of HIDException)(Sub() Outputs(5, 2) = Pause)
+
+            ' A removed item belongs to no collection and can be added again.
+            Dim Play As HIDItem = Outputs(0)
+            Dim Changed As Integer = 0
+            AddHandler Outputs.HIDItemChanged, Sub(s, e) Changed += 1
+            CType(Outputs, IList).RemoveAt(0)
+            Play.LogicalValue = 1
+            Assert.Equal(0, Changed)
+            CType(Outputs, IList).Add(Play)
+            Assert.Same(Play, Outputs(0))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RadioButtonOnSwitchesTheOthersOfItsGroupOff()
         Dim Dir As String = Nothing
         Using Device = NewDevice("radio", HIDDevice.ReadMethodType.NoRead, Dir)

@@ -622,7 +622,8 @@ Partial Public Class HIDDevice
             Try
                 If _return.Handle IsNot Nothing AndAlso _return.Handle.IsClosed = False Then
                     NativeMethods.CloseHandle(_return.Handle)
-                    _return.Handle.Close()
+                    ' The handle is closed above; the SafeHandle must not close it again.
+                    _return.Handle.SetHandleAsInvalid()
                 End If
             Catch ex As System.ObjectDisposedException
 

@@ -64,9 +64,9 @@ Public Class HIDItemCollection
         End Get
         Set(ByVal value As HIDItem)
             For Each MyItem As HIDItem In Me
-                If MyItem.DataIndex = DataIndex Then
+                If MyItem.ReportID = ReportID And MyItem.DataIndex = DataIndex Then
                     SyncLock Me.SyncRoot
-                        MyItem = value
+                        _List(_List.IndexOf(MyItem)) = value
                         Exit Property
                     End SyncLock
                 End If
@@ -81,6 +81,8 @@ Public Class HIDItemCollection
         Dim Item As HIDItem = Me(index)
         SyncLock Me.SyncRoot
             _List.RemoveAt(index)
+            RemoveHandler Item.Changed, AddressOf OnHIDItemChanged
+            Item.Parent = Nothing
         End SyncLock
         RaiseEvent HIDItemRemoved(Me, New HIDItemCollectionRemovedEventArgs(Item))
     End Sub

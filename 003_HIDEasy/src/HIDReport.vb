@@ -364,14 +364,9 @@ Imports System.Collections.Generic
                         'Set currItem's new Data to the report
                         HidpData.DataIndex = currDataItem
                         HidpData.Values.RawValue = _DataIndexedAndValued(currDataItem)
-                        ' Only button items whose ButtonIsOn is set are written into the report.
-                        ' Every other pair is counted as a success, so it never lands in the
-                        ' not-set list and keeps the value HidP_InitializeReportForID gave it.
-                        If tmpItem.IsButton AndAlso tmpItem.ButtonIsOn Then
-                            errorCode = SetData(tmpItem, HidpData, _ReportType, Report, ReportLength)
-                        Else
-                            errorCode = HIDClass.HID_ERROR_CODE.HIDP_STATUS_SUCCESS
-                        End If
+                        ' Every pair is written into the report: a value, or a button set on or
+                        ' off.
+                        errorCode = SetData(tmpItem, HidpData, _ReportType, Report, ReportLength)
                         ' A button that reports "not pressed" is taken as already in the wanted
                         ' state. Every other failure code is kept per data index instead of
                         ' aborting the whole report.

@@ -93,9 +93,11 @@ Public Class ExtTimer
                     Dim cl As New List(Of ExtTimerEvent)
                     Dim e As ExtTimerEvent
 
-                    For Each e In _EventsList
-                        cl.Add(e)
-                    Next
+                    SyncLock _EventsList.SyncRoot
+                        For Each e In _EventsList
+                            cl.Add(e)
+                        Next
+                    End SyncLock
 
                     'if events has some, scan and blink
                     If cl.Count <> 0 Then

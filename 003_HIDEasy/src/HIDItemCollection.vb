@@ -63,14 +63,13 @@ Public Class HIDItemCollection
             Return Nothing
         End Get
         Set(ByVal value As HIDItem)
-            For Each MyItem As HIDItem In Me
-                If MyItem.ReportID = ReportID And MyItem.DataIndex = DataIndex Then
-                    SyncLock Me.SyncRoot
-                        _List(_List.IndexOf(MyItem)) = value
-                        Exit Property
-                    End SyncLock
+            SyncLock Me.SyncRoot
+                Dim index As Int32 = Me.IndexOf(ReportID, DataIndex)
+                If index >= 0 Then
+                    _List(index) = value
+                    Exit Property
                 End If
-            Next
+            End SyncLock
             Throw New HIDException("HIDItem with ReportID=" + ReportID.ToString + " and DataIndex=" + DataIndex.ToString + " not found.")
         End Set
     End Property
